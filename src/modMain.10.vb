@@ -187,7 +187,7 @@ Partial Module modMain
                     SetAndMoveImages(img, firstPage, destPath & relativPath, conDest, cpymv)
 
                     Try
-                        LoadAndApplyRedactions(conDest, firstPage, firstPageRelative, currentPage, DocID, DocNumber)
+                        LoadAndApplyRedactions(conDest, destPath & relativPath & "\" & filePageName, firstPageRelative, currentPage, DocID, DocNumber)
                     Catch ex As Exception
                         ConversionLogWriter.LogException(DocID, DocNumber, ConversionSections.Images, String.Format("Exception occurred while applying redactions for image record (Page: {0}", currentPage.ToString), ex, EventType.Exception)
                     End Try
@@ -205,7 +205,7 @@ Partial Module modMain
             ' holds the last page number processed.
             currentPage = currentPage - 1
             If (Not currentPage = totalPages) Then
-                ConversionLogWriter.LogError(DocID, DocNumber, ConversionSections.Images, "Mismatch pages for document Document no pages: " + totalPages.ToString + " Pages Processed: " + (currentPage - 1).ToString, "", "", String.Empty, String.Empty, EventType.Invalid_Entry)
+                ConversionLogWriter.LogError(DocID, DocNumber, ConversionSections.Images, "Mismatch pages for document Document no pages: " + totalPages.ToString + " Pages Processed: " + currentPage.ToString, "", "", String.Empty, String.Empty, EventType.Invalid_Entry)
             End If
 
         Catch ex As Exception

@@ -629,7 +629,7 @@ Partial Module modMain
         Catch ex As Exception
             ' A failure ends only this record, and the caller goes on to the next row. The number
             ' logged is "Unknown", raw or cleaned, depending on how far processing got.
-            WriteConversionLog(log.DocNumber, 0, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred creating birth record", ConversionSections.Birth.ToString, EventType.Exception.ToString)
+            WriteConversionLog(0, log.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString, String.Empty), "Exception occurred creating birth record", ConversionSections.Birth.ToString, EventType.Exception.ToString)
         End Try
 
         ' This runs after the Try, so logs gathered before a failure are still stored, with

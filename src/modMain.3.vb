@@ -163,7 +163,7 @@ Partial Module modMain
         Catch ex As Exception
             ' The failure is logged under the raw document number with DocID 0 and type Exception
             ' in the Death section.
-            WriteConversionLog(docLog.DocNumber, "0", String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred creating death record", ConversionSections.Death.ToString, EventType.Exception.ToString)
+            WriteConversionLog(0, docLog.DocNumber, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred creating death record", ConversionSections.Death.ToString, EventType.Exception.ToString)
         End Try
     End Sub
     ''' <summary>

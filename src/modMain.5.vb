@@ -71,8 +71,8 @@ Partial Module modMain
                     notesSchool &= "Year: " & subject
                 End If
             End If
-            ' A Children line is added only when A9 is exactly "0".
-            If Not String.IsNullOrEmpty(classification) AndAlso classification = "0" Then
+            ' A Children line is added unless A9 is empty or "0".
+            If Not String.IsNullOrEmpty(classification) AndAlso classification <> "0" Then
                 If Not String.IsNullOrEmpty(notesSchool) Then
                     notesSchool &= Environment.NewLine & "Children: " & classification
                 Else
@@ -262,10 +262,9 @@ Partial Module modMain
         While dr.Read
 
             ' A null Key3 throws here, and with no handler it ends the whole pass. The number must
-            ' match what ConvertPlatMaps stored, which there is also trimmed and cut to 20
-            ' characters.
+            ' match what ConvertPlatMaps stored, so it is trimmed and cut to 20 characters as there.
             docNumber = dr("Key3")
-            docNumber = "I-" & docNumber
+            docNumber = Left("I-" & Trim(docNumber), 20)
             recordId = GetDocID(conDest, docNumber, dept)
 
             Dim partyName = ""

@@ -245,10 +245,9 @@ Partial Module modMain
             ' The page number is one past the pages already recorded for this document, so
             ' numbering depends on what is already stored for it.
             pageNum = GetDocPages(conDest, nDocID) + 1
-            imgFile = pageNum.ToString.PadLeft(4, "0") + ".tif"
 
             img.DocID = nDocID
-            img.FileName = sDocNumber & "-" & imgFile
+            img.FileName = sDocNumber & "-" & pageNum.ToString.PadLeft(4, "0") & ".tif"
             img.RelativePath = relativePath
             img.PageNumber = pageNum
 
@@ -301,16 +300,14 @@ Partial Module modMain
             imgFolder = srcPath
 
             ' The page number is one past the pages already recorded for this document in the
-            ' destination. With two pages stored, this reads 0003.tif from srcPath and stores it
-            ' as page 3.
+            ' destination. With two pages stored, the caller's imgFile is read from srcPath and
+            ' stored as page 3.
             pageNum = GetDocPages(conDest, nDocID) + 1
-            ' The name is padded to four digits, so page 7 becomes 0007.tif.
-            imgFile = pageNum.ToString.PadLeft(4, "0") + ".tif"
 
             img.DocID = nDocID
             ' The document number is prefixed so that pages of different documents in the same day
-            ' folder do not share names.
-            img.FileName = sDocNumber & "-" & imgFile
+            ' folder do not share names; the page is padded to four digits, so page 7 gives -0007.tif.
+            img.FileName = sDocNumber & "-" & pageNum.ToString.PadLeft(4, "0") & ".tif"
             img.RelativePath = relativePath
             img.PageNumber = pageNum
 

@@ -473,7 +473,7 @@ Partial Module modMain
         'read thru the source to build the file
         For Each file As IO.FileInfo In dir.GetFiles("*.*", IO.SearchOption.AllDirectories)
 
-            Dim current As String = file.FullName
+            Dim current As String = file.FullName.Replace(IO.Path.DirectorySeparatorChar, "\"c)
 
             ' The extension match ignores case, so .tif and .TIF are both listed. The .txt output
             ' itself is never listed.

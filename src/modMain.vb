@@ -435,7 +435,7 @@ Partial Module modMain
     '#################################
     Public bSplitFailed As Boolean = False
 
-    Public Const LETTERS As String = "ABCDEFGHIJKLMLOPQRSTUVWXYZ"
+    Public Const LETTERS As String = "ABCDEFGHIJKLMNOPQRSTUVWXYZ"
 
     Friend mDataFile As FileStream
     Friend mDataWriter As StreamWriter
@@ -495,9 +495,8 @@ Partial Module modMain
         ' "InstCode" must match the Key1 alias in ConvertInstruments' query, or the lookup finds
         ' no column.
         iInstCode = GetDataField(dr, docInstCodeField)
-        ' The type is taken from the code column as well, so each stored instrument gets its code
-        ' as its name.
-        iInstType = iInstCode
+        ' The type (the instrument's name) is Key2, aliased InstType in the same query.
+        iInstType = GetDataField(dr, "InstType")
         iv.setCode(iInstCode, iInstType, logs)
         iv.setInstrumentName(iInstType, logs)
         i = iv.Validate                                 'Validate & Sanitize

@@ -1,0 +1,7 @@
+Namespace DataController
+    Public Class Images
+        Public Shared Sub StoreImage(i As Domain.Image)
+            Rows.Insert("Images", "ID", {i})
+        End Sub
+    End Class
+End Namespace
