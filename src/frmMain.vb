@@ -43,8 +43,8 @@ Public Class frmMain
                 Case "Parties" : ConvertParties(OpenSource(), OpenDestination())
                 Case "Legals" : ConvertLegals(OpenSource(), OpenDestination())
                 Case "Marriage Licenses" : ConvertMarriageLicenses(OpenText(), OpenDestination())
-                Case "Images" : ConvertImages(OpenSource(), OpenDestination())
-                Case "Alpha-Page Images" : ConvertImagesForAlphaPages(OpenSource(), OpenDestination())
+                Case "Images" : ConvertImages(OpenDestinationAsSource(), OpenDestination())
+                Case "Alpha-Page Images" : ConvertImagesForAlphaPages(OpenDestinationAsSource(), OpenDestination())
                 Case "Image Data File" : CreateImageDataFile()
                 Case "Extra Pages From File" : ConvertImagesFromFile(OpenText(), OpenDestination())
             End Select
@@ -62,6 +62,11 @@ Public Class frmMain
 
     Private Function OpenSource() As OleDb.OleDbConnection
         Return OpenConnection(New OleDb.OleDbConnection(Setting("Source")))
+    End Function
+
+    ' The image routines read Documents and DocInstruments through OLE DB, from the destination.
+    Private Function OpenDestinationAsSource() As OleDb.OleDbConnection
+        Return OpenConnection(New OleDb.OleDbConnection("Provider=SQLOLEDB;" & Setting("Destination")))
     End Function
 
     Private Function OpenText() As Odbc.OdbcConnection

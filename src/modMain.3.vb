@@ -249,7 +249,7 @@ Partial Module modMain
                 ' The bitmap is opened only to count frames and is disposed at once, because GDI+
                 ' keeps a file opened by FromFile locked until disposal, which would block
                 ' splitting or moving it.
-                img = Bitmap.FromFile(sourceImagesPath & srcFolder & "\" & fileName)
+                img = Bitmap.FromFile((sourceImagesPath & srcFolder & "\" & fileName).Replace("\", IO.Path.DirectorySeparatorChar))
                 upperBound = img.GetFrameCount(FrameDimension.Page)
                 img.Dispose()
                 If upperBound > 1 Then 'multi page tiff file

@@ -17,7 +17,8 @@ Namespace CSA
             Dim bmp As Bitmap
             Using img As Image = Image.FromFile(path)
                 bmp = New Bitmap(img.Width, img.Height, Imaging.PixelFormat.Format24bppRgb)
-                bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
+                ' libgdiplus reads a TIFF without resolution tags as 0 dpi, which SetResolution refuses.
+                If img.HorizontalResolution > 0 Then bmp.SetResolution(img.HorizontalResolution, img.VerticalResolution)
                 Using g As Graphics = Graphics.FromImage(bmp)
                     g.DrawImage(img, 0, 0, img.Width, img.Height)
                     For Each r As Redaction In redactions

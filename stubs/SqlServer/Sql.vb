@@ -219,12 +219,18 @@ Module Sql
             ElseIf ch = """"c Then
                 quoted = True
             ElseIf ch = ","c Then
-                fields.Add(If(sb.Length = 0, Nothing, sb.ToString())) : sb.Clear()
+                fields.Add(Field(sb)) : sb.Clear()
             Else
                 sb.Append(ch)
             End If
         Next
-        fields.Add(If(sb.Length = 0, Nothing, sb.ToString()))
+        fields.Add(Field(sb))
         Return fields.ToArray()
+    End Function
+
+    ' A field without the spaces around it, as the text driver reads it; Nothing when empty.
+    Function Field(sb As StringBuilder) As String
+        Dim v = sb.ToString().Trim(" "c)
+        Return If(v = "", Nothing, v)
     End Function
 End Module

@@ -1,5 +1,5 @@
 ' What the job tests share: the SQL Server stand-in (stubs/SqlServer) started afresh for each test on a data
-' folder of the tests' own (port 11434, see App.config), the legacy and text sources, the image folders,
+' folder of the tests' own (at the port App.config names), the legacy and text sources, the image folders,
 ' and the program's own form, whose button runs a job the way a user does.
 <CollectionDefinition("stand-in", DisableParallelization:=True)>
 Public Class StandInCollection
@@ -9,7 +9,10 @@ End Class
 Public Class StandIn
     Implements IDisposable
 
-    Public Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "talnevio-tests")
+    ' The port is the one App.config names for the program; each port gets a root folder of its own.
+    Private Shared ReadOnly Port As String = Text.RegularExpressions.Regex.Match(
+        Configuration.ConfigurationManager.ConnectionStrings("Destination").ConnectionString, "127\.0\.0\.1,(\d+)").Groups(1).Value
+    Public Shared ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "talnevio-tests-" & Port)
     Public Shared ReadOnly TextFolder As String = Path.Combine(Root, "data", "Text")
     Public Shared ReadOnly Source As String = Path.Combine(Root, "source")
     Public Shared ReadOnly Resources As String = Path.Combine(Root, "resources")
@@ -24,9 +27,9 @@ Public Class StandIn
         Directory.CreateDirectory(TextFolder)
         Directory.CreateDirectory(Source)
         File.Copy(Path.Combine(Solution, "src", "schema.ini"), Path.Combine(TextFolder, "schema.ini"))
-        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" 11434 ""{1}"" ""{2}""",
+        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" {3} ""{1}"" ""{2}""",
             Path.Combine(Solution, "stubs", "SqlServer", "bin", "Debug", "net48", "SqlServer.exe"), Path.Combine(Root, "data"),
-            Path.Combine(Solution, "src", "Destination.sql"))) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            Path.Combine(Solution, "src", "Destination.sql"), Port)) With {.UseShellExecute = False, .RedirectStandardOutput = True}
         server = Process.Start(info)
         server.StandardOutput.ReadLine()
         SqlClient.SqlConnection.ClearAllPools()
@@ -42,7 +45,7 @@ Public Class StandIn
     End Sub
 
     Public Shared Function Connection(catalog As String) As SqlClient.SqlConnection
-        Dim con As New SqlClient.SqlConnection("Data Source=127.0.0.1,11434;Initial Catalog=" & catalog & ";User ID=t;Password=t")
+        Dim con As New SqlClient.SqlConnection("Data Source=127.0.0.1," & Port & ";Initial Catalog=" & catalog & ";User ID=t;Password=t")
         con.Open()
         Return con
     End Function
