@@ -239,7 +239,7 @@ Partial Module modMain
 
             ' The id read back here is what the caller passes to ProcessMarriagePartiesParents as
             ' the parents' partyID.
-            party_id = GetNewRecordID(conDest, "MarrageParties")
+            party_id = GetNewRecordID(conDest, "MarriageParties")
 
             Return party_id
         Catch ex As Exception

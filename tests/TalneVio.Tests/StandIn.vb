@@ -91,27 +91,24 @@ Public Class StandIn
         File.WriteAllLines(Path.Combine(TextFolder, name), lines)
     End Sub
 
-    ' A TIFF of the given pages, each page white with its number of black pixels in the top row.
+    ' A TIFF of the given pages, each page white with its number of black pixels in the top row. libgdiplus
+    ' writes one page a file, so ImageMagick joins the pages.
     Public Shared Sub WriteTiff(file As String, Optional pages As Integer = 1)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
-        Dim frames = Enumerable.Range(1, pages).Select(Function(p)
-                                                          Dim b As New Drawing.Bitmap(40, 30)
-                                                          Using g = Drawing.Graphics.FromImage(b)
-                                                              g.Clear(Drawing.Color.White)
-                                                          End Using
-                                                          For x = 0 To p - 1 : b.SetPixel(x, 0, Drawing.Color.Black) : Next
-                                                          Return b
-                                                      End Function).ToList()
-        Dim codec = Drawing.Imaging.ImageCodecInfo.GetImageEncoders().First(Function(c) c.MimeType = "image/tiff")
-        Dim ps As New Drawing.Imaging.EncoderParameters(1)
-        ps.Param(0) = New Drawing.Imaging.EncoderParameter(Drawing.Imaging.Encoder.SaveFlag, CLng(Drawing.Imaging.EncoderValue.MultiFrame))
-        frames(0).Save(file, codec, ps)
-        For Each f In frames.Skip(1)
-            ps.Param(0) = New Drawing.Imaging.EncoderParameter(Drawing.Imaging.Encoder.SaveFlag, CLng(Drawing.Imaging.EncoderValue.FrameDimensionPage))
-            frames(0).SaveAdd(f, ps)
+        Dim names As New List(Of String)
+        For p = 1 To pages
+            Using b As New Drawing.Bitmap(40, 30)
+                Using g = Drawing.Graphics.FromImage(b)
+                    g.Clear(Drawing.Color.White)
+                End Using
+                For x = 0 To p - 1 : b.SetPixel(x, 0, Drawing.Color.Black) : Next
+                names.Add(file & "." & p & ".tif")
+                b.Save(names.Last(), Drawing.Imaging.ImageFormat.Tiff)
+            End Using
         Next
-        ps.Param(0) = New Drawing.Imaging.EncoderParameter(Drawing.Imaging.Encoder.SaveFlag, CLng(Drawing.Imaging.EncoderValue.Flush))
-        frames(0).SaveAdd(ps)
+        If pages = 1 Then File.Move(names(0), file) : Return
+        Process.Start("convert", String.Join(" ", names.Select(Function(n) """" & n & """")) & " """ & file & """").WaitForExit()
+        names.ForEach(AddressOf File.Delete)
     End Sub
 
     ' The program's main form, its controls as a user leaves them before a job.
