@@ -106,9 +106,9 @@ Public Class StandIn
                 b.Save(names.Last(), Drawing.Imaging.ImageFormat.Tiff)
             End Using
         Next
-        If pages = 1 Then File.Move(names(0), file) : Return
+        If pages = 1 Then IO.File.Move(names(0), file) : Return
         Process.Start("convert", String.Join(" ", names.Select(Function(n) """" & n & """")) & " """ & file & """").WaitForExit()
-        names.ForEach(AddressOf File.Delete)
+        names.ForEach(AddressOf IO.File.Delete)
     End Sub
 
     ' The program's main form, its controls as a user leaves them before a job.
