@@ -577,6 +577,7 @@ Partial Module modMain
             GlobalMethods.UpdateStatus("Converting legals for doc " & sDocNumber, currentCount, totalCount)
 
             Legals.StoreLegal(legal)
+            If logs.Any Then ConversionLogProvider.StoreConversionLogs(logs)
         Catch ex As Exception
             logWriter.LogException(nDocID, sDocNumber, GlobalMethods.ConversionSections.Legals, "Exception occurred while writing legal record", ex, GlobalMethods.EventType.Exception)
         End Try
