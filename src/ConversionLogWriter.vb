@@ -1,5 +1,3 @@
-Imports ConversionStorage.Domain
-
 ''' <summary>Writes single entries straight to the destination's ConversionLog through ConversionStorage.</summary>
 Public Class ConversionLogWriter
     Private ReadOnly section As ConversionSections
@@ -10,9 +8,7 @@ Public Class ConversionLogWriter
 
     Public Shared Sub LogError(ByVal docID As Integer, ByVal docNumber As String, ByVal section As ConversionSections, ByVal comment As String,
                                ByVal originalValue As String, ByVal newValue As String, ByVal exceptionText As String, ByVal innerException As String, ByVal type As EventType)
-        ConversionStorage.DataController.ConversionLogProvider.StoreConversionLogs(New List(Of ConversionLog) From {New ConversionLog With {
-            .DocID = docID, .DocNumber = docNumber, .OriginalValue = originalValue, .NewValue = newValue, .Exception = exceptionText,
-            .InnerException = innerException, .Comment = comment, .ConversionSection = section.ToString, .Type = type.ToString}})
+        WriteConversionLog(docID, docNumber, originalValue, newValue, exceptionText, innerException, comment, section.ToString, type.ToString)
     End Sub
 
     Public Shared Sub LogException(ByVal docID As Integer, ByVal docNumber As String, ByVal section As ConversionSections, ByVal comment As String, ByVal ex As Exception, ByVal type As EventType)
