@@ -153,4 +153,16 @@ Public Class DocumentJobTests
         StandIn.WriteText("Death.txt", "Key,Name", "1,CAL", "2,DEE")
         Vital("Birth and Death", "Birth", "Death")
     End Sub
+
+    ' A record that fails after its document is stored is logged with DocID 0 and its number, in its own section.
+    <Fact> Public Sub BirthAndDeathFailuresAreLogged()
+        StandIn.Dest("DROP TABLE BirthAndDeath")
+        StandIn.WriteText("BIRTH.txt", "Key,Name", "1,ANN")
+        StandIn.WriteText("Death.txt", "Key,Name", "1,CAL")
+        StandIn.Form()
+        StandIn.Run("Birth and Death")
+        Dim logs = StandIn.Rows("SELECT DocID, DocNumber, ConversionSection, Comment FROM ConversionLog WHERE Type = 'Exception' ORDER BY ID")
+        Assert.Equal({"0||Birth|Exception occurred creating birth record", "0||Death|Exception occurred creating death record"},
+                     logs.Cast(Of DataRow).Select(Function(r) String.Join("|", r.ItemArray)))
+    End Sub
 End Class
