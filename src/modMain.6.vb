@@ -219,7 +219,7 @@ Partial Module modMain
 
         Try
             nDocID = doc
-            pType = dr("A1")
+            pType = dr("A1") & ""
             dtRecordDate = Nothing
             sFields = vbNullString
             sValues = vbNullString

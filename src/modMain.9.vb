@@ -319,7 +319,7 @@ Partial Module modMain
 
         Catch ex As Exception
 
-            WriteConversionLog(zDocID, zDocNumber, zPageRaw, zPageRaw.Substring(0, 4), String.Empty, ex.Message, "Exception processing this record. There should be " & zPages & " Pages for this record.", "Images-Exception", "Exception")
+            WriteConversionLog(zDocID, zDocNumber, zPageRaw, Left(zPageRaw, 4), String.Empty, ex.Message, "Exception processing this record. There should be " & zPages & " Pages for this record.", "Images-Exception", "Exception")
 
         End Try
 

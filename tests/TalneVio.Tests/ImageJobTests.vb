@@ -33,14 +33,16 @@ Public Class ImageJobTests
         StandIn.LegacyObjects("A1 varchar(20), A3 varchar(20), E1 varchar(50), D1 varchar(100), CreationDate int, CreationTime int",
             "1, 2010, 0, 'NONE', '', 'P2', '', '', '', 'X:\client\Images\Plats\gone.tif', 73118, 0",
             "2, 2010, 0, 'SMITH', '', '  PLAT-0001-ABCDEFGHIJKLMNOP ', '12-34', 'NORTH', 'corner lot', 'X:\client\Images\Plats\Sub\m1.tif', 73118, 360000",
-            "3, 2010, 0, 'ZED', '', 'PLAT-0001-ABCDEFGHIJ', '', '', '', 'X:\client\Images\Plats\Sub\m2.tif', 73118, 0")
+            "3, 2010, 0, 'ZED', '', 'PLAT-0001-ABCDEFGHIJ', '', '', '', 'X:\client\Images\Plats\Sub\m2.tif', 73118, 0",
+            "4, 2010, 0, 'ZZ', '', 'PLAT-0002', NULL, '', '', 'X:\client\Images\Plats\Sub\m3.tif', 73118, 0")
         Put(Path.Combine(StandIn.Source, "Sub", "m1.tif"), "m1")
         Put(Path.Combine(StandIn.Source, "Sub", "m2.tif"), "m2")
+        Put(Path.Combine(StandIn.Source, "Sub", "m3.tif"), "m3")
         Put(Path.Combine(StandIn.Source, "Sub", "0001.tif"), "page-numbered")
         StandIn.Form().cboInstruments.Text = "PLAT"
         StandIn.Run("Plat Maps")
         Const num = "I-PLAT-0001-ABCDEFGH"
-        Assert.Equal(1, CInt(StandIn.Dest("SELECT COUNT(*) FROM Documents")))
+        Assert.Equal(2, CInt(StandIn.Dest("SELECT COUNT(*) FROM Documents")))
         Dim d = StandIn.Rows("SELECT DocID, DepartmentID, RecordDateTime, Notes FROM Documents WHERE DocNumber = @p0", num)(0)
         Assert.Equal(1, CInt(d("DepartmentID")))
         Assert.Equal(#3/7/2001 1:00:00 AM#, CDate(d("RecordDateTime")))
@@ -56,6 +58,8 @@ Public Class ImageJobTests
         Assert.Equal({"Recorder\2001\Mar\07", num & "-0001.tif", "1"}, i(0).ItemArray.Select(Function(v) v.ToString()))
         Assert.Equal("m2", IO.File.ReadAllText(Stored("Recorder", "2001", "Mar", "07", num & "-0001.tif")))
         Assert.Equal(1, Logged("DocNumber = 'I-P2' AND Type = 'File_Not_Found'"))
+        ' A null deed book-page still gets its image.
+        Assert.Equal("m3", IO.File.ReadAllText(Stored("Recorder", "2001", "Mar", "07", "I-PLAT-0002-0001.tif")))
     End Sub
 
     <Fact> Public Sub PlatParties()
@@ -133,6 +137,9 @@ Public Class ImageJobTests
         StandIn.Dest("INSERT INTO Documents (DepartmentID, DocNumber, RecordDateTime, Pages) VALUES (2, 'AP-2', '2015-03-07', 1)")
         StandIn.Dest("INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (1, 1, 'B12', '0120')")
         StandIn.Dest("INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (2, 1, 'B12', '0123A')")
+        ' A document converted with no page, first in DocNumber order, is logged and the pass goes on.
+        StandIn.Dest("INSERT INTO Documents (DepartmentID, DocNumber, RecordDateTime, Pages) VALUES (1, 'AP-0', '2015-03-07', 1)")
+        StandIn.Dest("INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (3, 1, 'B12', '')")
         For Each s In {""}.Concat("ABCDEFGHIJKLMN".Select(Function(c) c.ToString()))
             Put(Path.Combine(StandIn.Source, "B12", "0120" & s & ".tif"), "0120" & s)
         Next
@@ -148,6 +155,7 @@ Public Class ImageJobTests
         Assert.Equal(1, Logged("DocID = 1 AND Comment LIKE 'Hit expected Doc # Pages 15 and # of Images 15 %'"))
         Assert.Equal("0123A", IO.File.ReadAllText(Stored("Birth", "2015", "Mar", "07", "AP-2-0001.tif")))
         Assert.Equal(1, Logged("DocID = 2 AND Type = 'Alpha Pages' AND OriginalValue = '0123A' AND NewValue = '0123'"))
+        Assert.Equal(1, Logged("DocID = 3 AND ConversionSection = 'Images-Exception'"))
     End Sub
 
     <Fact> Public Sub ImageDataFile()

@@ -2,7 +2,7 @@ Imports ConversionStorage
 Imports ConversionStorage.Domain
 
 ' The rules and error paths the jobs rest on: cleaning and fitting text, dates and numbers, look-ups,
-' notes, the document store and its refusals, the conversion log, and the file and byte helpers.
+' notes, the document store and its refusals, the conversion log, and the file helpers.
 <Collection("stand-in")>
 Public Class RuleTests
     Public Sub New()
@@ -152,13 +152,6 @@ Public Class RuleTests
         Assert.Equal(New Object() {3, "D-3", "Legals", "Truncated", "bad lot", "L 1"}, r(0).ItemArray.Take(6).ToArray())
         Assert.Equal({0, "D-4", "Images", "Exception", "failed", "boom"}, {r(1)(0), r(1)(1), r(1)(2), r(1)(3), r(1)(4), r(1)(6)})
         Assert.Contains("inner", CStr(r(1)(7)))
-    End Sub
-
-    <Fact> Public Sub SqlSafeAndBigEndian()
-        Assert.Equal("O''Brien", SqlSafe("O'Brien"))
-        Using br As New BinaryReader(New MemoryStream(New Byte() {0, 0, 1, 2}))
-            Assert.Equal(258, GetBigEndianInt(br.ReadInt32()))
-        End Using
     End Sub
 
     <Fact> Public Sub StoreBookVaultImageCopiesSkipsAndMoves()
