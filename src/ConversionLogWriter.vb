@@ -1,9 +1,7 @@
 ''' <summary>Writes single entries straight to the destination's ConversionLog through ConversionStorage.</summary>
 Public Class ConversionLogWriter
-    Private ReadOnly section As ConversionSections
-
+    ' Each entry is given its own section, so the one named here is not kept.
     Public Sub New(ByVal section As ConversionSections)
-        Me.section = section
     End Sub
 
     Public Shared Sub LogError(ByVal docID As Integer, ByVal docNumber As String, ByVal section As ConversionSections, ByVal comment As String,

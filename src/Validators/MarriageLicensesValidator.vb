@@ -36,19 +36,23 @@ Public Class MarriageLicensesValidator
         d.ReturnedDate = ToDate(value, format, defaultValue, logs, logTemplate, isValid)
     End Sub
 
+    Private Function UserID(ByVal name As String, ByVal con As SqlClient.SqlConnection, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog) As Integer?
+        Return LookupID(con, "SELECT ID FROM Users WHERE Name = @value", name, "User", logs, logTemplate)
+    End Function
+
     ''' <summary>The person looked up by name in Users.</summary>
     Public Sub setRecordedBy(ByVal value As String, ByVal con As SqlClient.SqlConnection, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        d.RecordedByID = LookupID(con, "SELECT ID FROM Users WHERE Name = @value", value, "User", logs, logTemplate)
+        d.RecordedByID = UserID(value, con, logs, logTemplate)
     End Sub
 
     ''' <summary>The person looked up by name in Users.</summary>
     Public Sub setIssuedBy(ByVal value As String, ByVal con As SqlClient.SqlConnection, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        d.IssuedByID = LookupID(con, "SELECT ID FROM Users WHERE Name = @value", value, "User", logs, logTemplate)
+        d.IssuedByID = UserID(value, con, logs, logTemplate)
     End Sub
 
     ''' <summary>The person looked up by name in Users.</summary>
     Public Sub setReturnedBy(ByVal value As String, ByVal con As SqlClient.SqlConnection, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
-        d.ReturnedByID = LookupID(con, "SELECT ID FROM Users WHERE Name = @value", value, "User", logs, logTemplate)
+        d.ReturnedByID = UserID(value, con, logs, logTemplate)
     End Sub
 
     Public Sub setRecordedByTitle(ByVal value As String, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
