@@ -20,6 +20,7 @@ Public Module GlobalMethods
         Legals
         Parties
         Marriage
+        Subdivisions
     End Enum
 
     Public Enum EventType

@@ -56,8 +56,8 @@ Partial Module modMain
 
             Dim imgValidator As New ImagesValidator
             imgValidator.setDocID(DocID)
-            ' No ".tif" extension is added here. Page 7 gives "<DocNumber>-0007".
-            Dim fileName As String = DocNumber1 & "-" & page.ToString().PadLeft(4, "0")
+            ' Page 7 gives "<DocNumber>-0007.tif".
+            Dim fileName As String = DocNumber1 & "-" & page.ToString().PadLeft(4, "0") & ".tif"
             imgValidator.setFileName(fileName)
             imgValidator.setPageNumber(page)
             imgValidator.setRelativePath(deptvar)
@@ -81,7 +81,7 @@ Partial Module modMain
             Dim fullsrc As String = srcPath & historyToken1
             SetAndMoveImages(img, (fullsrc & "\" & ImageFileName), destPath & deptvar, conDest, cpymv)
         Catch ex As Exception
-
+            ConversionLogWriter.LogException(doc, cl.DocNumber, ConversionSections.Images, String.Format("Exception occurred while converting image record (Page: {0})", page), ex, EventType.Exception)
 
         End Try
 
@@ -457,7 +457,7 @@ Partial Module modMain
             TiffChunk = br.ReadBytes(pageLengths(i))
             dirPath = dest
 
-            pageNum = i + 1 + 1
+            pageNum = i + 1
             pageString = pageNum.ToString.PadLeft(4, "0")
             pageIndicator = pageString + ".tif"
 

@@ -214,12 +214,8 @@ Partial Module modMain
         Do While dr.Read()
             currentCount += 1
 
-            ' The per-folder counter restarts at every 1000th row, and that counter becomes the
-            ' image's file name. Rows 1 to 999 get 0001.tif to 0999.tif, row 1000 gets 0001.tif
-            ' again, row 1999 gets 1000.tif and row 2000 starts over at 0001.tif.
-            If currentCount Mod 1000 = 0 Then
-                dispCountFolder = 0
-            End If
+            ' The counter becomes the image's file name, so it never starts over: row 1000 gets
+            ' 1000.tif rather than the name of an earlier row's image.
             dispCountFolder += 1
 
             ProcessHistoricalIndex(dr, conDest, cmdDest, currentCount, totalCount, dispCountFolder, logs)

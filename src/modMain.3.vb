@@ -377,7 +377,7 @@ Partial Module modMain
                 Try
                     CmdDest.ExecuteNonQuery()
                 Catch ex As Exception
-
+                    WriteConversionLog(DocID, docNumber, String.Empty, CStr(Cons), ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString), "Exception occurred updating consideration", ConversionSections.Documents.ToString, EventType.Exception.ToString)
                 End Try
             End If
         Loop
@@ -434,7 +434,7 @@ Partial Module modMain
             sourceInstrument = ""
             destinationInstrument = ""
             sourceInstrument = rtText("OldCode")
-            destinationInstrument = rtText("NewCode")
+            destinationInstrument = rtText("NewCode") & ""
             ' Dictionary.Add throws on a repeated OldCode, which ends the method before any
             ' document is converted, so the CSV needs unique old codes.
             instrumentMap.Add(sourceInstrument, destinationInstrument)

@@ -242,8 +242,8 @@ Partial Module modMain
                 UpdateStatus("Updating doc " & doc.DocNumber, currentCount, totalCount, False)
 
                 ' Update mode only changes documents that already exist. A docId of 0 means
-                ' nothing is changed, and that 0 is then used for the log entries and the legal
-                ' record below.
+                ' nothing is changed, and that 0 is then used for the log entries; no legal record
+                ' is stored.
                 docId = GetKeyId(conDest, doc.DocNumber)
                 If docId > 0 Then
 
@@ -340,8 +340,8 @@ Partial Module modMain
             End If
 
             ' The legal description is stored in both modes, always as the first legal (sort 1) of
-            ' the document.
-            If Not IsDBNull(dr("D1")) Then
+            ' the document, once the document has an id.
+            If docId > 0 AndAlso Not IsDBNull(dr("D1")) Then
                 Dim pDesc As String = GetDataField(dr, "D1")
                 If Not String.IsNullOrEmpty(pDesc) Then
                     Dim newLegal = New Legal
@@ -355,7 +355,12 @@ Partial Module modMain
 
         Catch ex As Exception
             ' Any exception stops the remaining steps for this record. The record is logged under
-            ' "Unknown" if it failed before the document number was read.
+            ' "Unknown" if it failed before the document number was read. Its validation entries
+            ' are stored as they stand and cleared, so the next record does not take them.
+            If logs.Any() Then
+                DataController.ConversionLogProvider.StoreConversionLogs(logs)
+                logs.Clear()
+            End If
             WriteConversionLog(0,
                                cl.DocNumber,
                                instName,
@@ -440,6 +445,7 @@ Partial Module modMain
 
             ProcessSchoolRecords(dr, conSrc, conDest, cmdDest, instID, departmentId, cnt, iGC, logs)
         End While
+        dr.Close()
 
         cmd.Dispose()
         cmdDest.Dispose()

@@ -8,8 +8,8 @@ Partial Module modMain
 
     ''' <summary>
     ''' Builds one "S-" document from a school census row, with its conversion key, instrument,
-    ''' event log, school parties and child parties. Any exception ends this record silently, and
-    ''' parties already stored are kept.
+    ''' event log, school parties and child parties. Any exception ends this record and is logged,
+    ''' and parties already stored are kept.
     ''' </summary>
     Public Sub ProcessSchoolRecords(ByVal dr As OleDbDataReader, ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection, _
                               ByVal cmdDest As SqlCommand, ByVal inst As Integer, ByVal dept As Integer, _
@@ -173,7 +173,7 @@ Partial Module modMain
                     For Each row In tbl.Rows
                         Dim gtr As Party
                         Dim studentName, studentDOB As String
-                        studentName = row("Key1")
+                        studentName = row("Key1") & ""
                         Dim birthDate As Integer = Val(row("Key2") & "")
                         studentDOB = String.Empty
                         If birthDate > 0 Then
@@ -213,7 +213,8 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
-
+            WriteConversionLog(recordId, "S-" & Val(dr("ID") & ""), String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()),
+                               "Exception occurred processing school record", ConversionSections.Documents.ToString(), EventType.Exception.ToString())
         End Try
 
     End Sub
@@ -261,9 +262,9 @@ Partial Module modMain
 
         While dr.Read
 
-            ' A null Key3 throws here, and with no handler it ends the whole pass. The number must
-            ' match what ConvertPlatMaps stored, so it is trimmed and cut to 20 characters as there.
-            docNumber = dr("Key3")
+            ' A null Key3 gives "I-", which matches no document. The number must match what
+            ' ConvertPlatMaps stored, so it is trimmed and cut to 20 characters as there.
+            docNumber = dr("Key3") & ""
             docNumber = Left("I-" & Trim(docNumber), 20)
             recordId = GetDocID(conDest, docNumber, dept)
 
@@ -584,6 +585,10 @@ Partial Module modMain
             End Try
 
         End While
+        dr.Close()
+
+        cmd.Dispose()
+        cmdDest.Dispose()
     End Sub
 
 End Module

@@ -195,6 +195,7 @@ Partial Module modMain
                 Next
             End If
         End While
+        drSrcObjs.Close()
 
     End Sub
     Public Sub ConvertImageOnly(ByVal conSrc As Odbc.OdbcConnection, ByVal conDest As SqlConnection)
@@ -255,7 +256,7 @@ Partial Module modMain
             SetAndMoveImages(img, srcPath & imgFile, destPath & relativePath, conDest, cpymv)
 
         Catch ex As Exception
-
+            ConversionLogWriter.LogException(nDocID, sDocNumber, ConversionSections.Images, "Exception occurred converting image " & imgFile, ex, EventType.Exception)
         End Try
 
     End Sub
@@ -315,7 +316,7 @@ Partial Module modMain
             SetAndMoveImages(img, srcPath & imgFile, destPath & relativePath, conDest, cpymv)
 
         Catch ex As Exception
-
+            ConversionLogWriter.LogException(nDocID, sDocNumber, ConversionSections.Images, "Exception occurred converting image " & imgFile, ex, EventType.Exception)
         End Try
 
     End Sub
@@ -371,7 +372,7 @@ Partial Module modMain
 
     ''' <summary>
     ''' Stores one party from the current row with the next sort number for its document and type,
-    ''' plus its address when any part is present.
+    ''' plus, once the party is stored, its address when any part is present.
     ''' </summary>
     Public Sub ProcessParties(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection, ByVal typ As PartiesValidator.PartyType, ByVal currentCount As Integer, ByVal totalCount As Integer, ByVal type As Integer, ByVal logs As List(Of ConversionLog))
         Dim nDocID As Integer, sDocNumber As String, theLog As New ConversionLog, cLog As ConversionLog
@@ -427,9 +428,9 @@ Partial Module modMain
             If Not IsDBNull(dr("State")) Then sState = GetDataField(dr, "State")
             If Not IsDBNull(dr("Zip")) Then sZip = GetDataField(dr, "Zip")
 
-            ' An address is validated and stored only when at least one of its five parts is
-            ' non-empty.
-            If Not String.IsNullOrEmpty(sAddress1) Or Not String.IsNullOrEmpty(sAddress2) Or Not String.IsNullOrEmpty(sCity) Or Not String.IsNullOrEmpty(sState) Or Not String.IsNullOrEmpty(sZip) Then
+            ' An address is validated and stored only when its party was stored and at least one
+            ' of its five parts is non-empty.
+            If party IsNot Nothing AndAlso (Not String.IsNullOrEmpty(sAddress1) Or Not String.IsNullOrEmpty(sAddress2) Or Not String.IsNullOrEmpty(sCity) Or Not String.IsNullOrEmpty(sState) Or Not String.IsNullOrEmpty(sZip)) Then
                 Dim addrValidator As New PartyAddressValidator
                 addrValidator.setPartyID(partyID)
                 addrValidator.setAddress1(sAddress1)

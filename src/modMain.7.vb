@@ -182,7 +182,7 @@ Partial Module modMain
             currentLog.Exception = ex.Message
             currentLog.InnerException = String.Empty
             currentLog.Comment = "Exception occurred writing marriage license record"
-            currentLog.ConversionSection = ConversionSections.Parties.ToString
+            currentLog.ConversionSection = ConversionSections.Marriage.ToString
             currentLog.Type = EventType.Exception.ToString
 
             logs.Add(currentLog)
@@ -195,9 +195,9 @@ Partial Module modMain
             logs.Clear()
         End If
 
-        ' The Nullable Integer is converted to the String return type, and the caller converts it
-        ' back with CInt.
-        Return iLicenseID
+        ' The license id goes back as text, or Nothing when no license was stored; the caller
+        ' converts it back with CInt.
+        Return If(iLicenseID.HasValue, CStr(iLicenseID.Value), Nothing)
     End Function
 
     ''' <summary>
@@ -313,9 +313,8 @@ Partial Module modMain
             marrPartyValidator.setFelonyLocation(GetDataField(dr, ""), True, logs, logTemplate)
             marrPartyValidator.setCourtType(GetDataField(dr, ""), True, logs, logTemplate)
             marrPartyValidator.setProofDescription(GetDataField(dr, ""), True, logs, logTemplate)
-            ' CDate throws on a DBNull or unparseable birth date, which sends the whole bride,
-            ' parents included, to the catch below.
-            marrPartyValidator.setDOB(CDate(GetDataField(dr, "")))
+            ' The birth date goes in as text; an empty one leaves the date unset.
+            marrPartyValidator.setDOB(GetDataField(dr, ""))
             ' The date ended is set only when the source column holds a value; otherwise the
             ' setter is never called.
             If Not IsDBNull(dr.Item("")) Then
@@ -416,13 +415,12 @@ Partial Module modMain
             marrPartyValidator2.setFelonyLocation(GetDataField(dr, ""), True, logs, logTemplate)
             marrPartyValidator2.setCourtType(GetDataField(dr, ""), True, logs, logTemplate)
             marrPartyValidator2.setProofDescription(GetDataField(dr, ""), True, logs, logTemplate)
-            ' As with the bride, a DBNull or unparseable date of birth throws and skips the groom
-            ' and his parents.
-            marrPartyValidator2.setDOB(CDate(GetDataField(dr, marriageParty2DOBField)))
+            ' As with the bride, the date of birth goes in as text.
+            marrPartyValidator2.setDOB(GetDataField(dr, marriageParty2DOBField))
             If Not IsDBNull(dr.Item(marriageParty2DateEndedField)) Then
-                ' The same column is read as an object and converted with CDate, whereas the
-                ' bride's date ended is read through getDataFieldAsDateTime.
-                marrPartyValidator2.setDateEnded(CDate(GetDataField(dr, marriageParty2DateEndedField)))
+                ' The date ended goes in as text too, whereas the bride's is read through
+                ' getDataFieldAsDateTime.
+                marrPartyValidator2.setDateEnded(GetDataField(dr, marriageParty2DateEndedField))
             End If
 
             Dim party As New Domain.MarriageParty

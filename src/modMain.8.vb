@@ -13,6 +13,9 @@ Partial Module modMain
         ' row it stores the party first and then that party's parents, linking them through the id
         ' the party store returns. One Catch covers the whole method and logs any failure under
         ' the Parties section. Queued logs are flushed at the end on both paths.
+        ' The license row's reader keeps the source connection busy, so the party tables are read
+        ' through a connection of their own, closed on both paths.
+        Dim conParties As New Odbc.OdbcConnection(System.Configuration.ConfigurationManager.ConnectionStrings("Text").ConnectionString)
         Try
             Dim odtcmd As New Odbc.OdbcCommand
             Dim dt As New DataTable
@@ -41,6 +44,8 @@ Partial Module modMain
             ' The table and key column are concatenated into the SQL text, but the key value is
             ' bound through the positional ? placeholder. ODBC matches parameters by order, not by
             ' name.
+            conParties.Open()
+            odtcmd.Connection = conParties
             odtcmd.CommandText = strQuery
             odtcmd.Parameters.AddWithValue("?", strDocID)
             odta.SelectCommand = odtcmd
@@ -57,11 +62,11 @@ Partial Module modMain
             While (odtDataReader.Read())
                 iPartyID += 1
                 ' ProcessMarriageParties returns the new party's destination id, or 0 when storing
-                ' the party threw. The parents are still attempted with that value; for example, a
-                ' failed party store hands partyID 0 to the parent step.
+                ' the party threw; the parents are stored only for a stored party.
                 Dim i As Integer = ProcessMarriageParties(odtDataReader, conDest, iPartyID, iRecCount, logs, licenseId, MarriagePartiesValidator.Type.Bride)
-                ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyID, iRecCount, logs, i)
+                If i > 0 Then ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyID, iRecCount, logs, i)
             End While
+            odtDataReader.Close()
 
             ' query the table
             strQuery = "SELECT * FROM " & groomTable & " WHERE " & marraigeIDField & " = ?"
@@ -69,6 +74,7 @@ Partial Module modMain
             ' in the command's Parameters collection, so the groom query binds the same key value.
             odtcmd.CommandText = strQuery
             odta.SelectCommand = odtcmd
+            dt.Clear()
             odta.Fill(dt)
             iRecCount = dt.Rows.Count
             iPartyID = 0
@@ -79,7 +85,7 @@ Partial Module modMain
                 iPartyID += 1
 
                 Dim i As Integer = ProcessMarriageParties(odtDataReader, conDest, iPartyID, iRecCount, logs, licenseId, MarriagePartiesValidator.Type.Groom)
-                ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyID, iRecCount, logs, i)
+                If i > 0 Then ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyID, iRecCount, logs, i)
             End While
 
             odtDataReader.Close()
@@ -102,6 +108,8 @@ Partial Module modMain
                     .Type = EventType.Exception.ToString()
                 }
             logs.Add(__)
+        Finally
+            conParties.Close()
         End Try
         ' The log list is stored and then cleared on both the success and exception paths, so each
         ' entry is written once even though the same list is shared with the party methods.
@@ -427,6 +435,7 @@ Partial Module modMain
             ProcessImagesForAlphaPages(objReader, sqlDestConnection, MYCMD, strImagesSourcePath, OK_MI_DIR, choosenAction, iCounter, iRecCount, logs, count)
             count += iPageCount
         End While
+        objReader.Close()
         ' Only the commands are disposed. Both connections were passed in and remain open for the
         ' caller to close.
         OLDCMD.Dispose()

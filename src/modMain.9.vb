@@ -179,7 +179,7 @@ Partial Module modMain
 
                     End If
 
-                    If page = startPage & zPageRaw.Length > 4 Then
+                    If page = startPage And zPageRaw.Length > 4 Then
 
                         imageFile = zPageRaw.PadLeft(4, "0"c) & ".tif"
                         absImagePath = zDestPath & "\" & imageFile
@@ -208,10 +208,11 @@ Partial Module modMain
                     End If
 
                     ' Letters are tried in order, and the loop stops at the first letter with no
-                    ' file. If A exists, B is missing and C exists, C is not picked up.
+                    ' file. If A exists, B is missing and C exists, C is not picked up. The letter
+                    ' already taken as the raw page is skipped.
                     For iLetters As Integer = 0 To LETTERS.Length - 1
 
-                        If zPageRaw <> page.ToString.PadLeft(4, "0"c) & LETTERS.Substring(iLetters, 1) & ".tif" Then
+                        If zPageRaw <> page.ToString.PadLeft(4, "0"c) & LETTERS.Substring(iLetters, 1) Then
 
                             imageFile = page.ToString.PadLeft(4, "0"c) & LETTERS.Substring(iLetters, 1) & ".tif"
                             absImagePath = zDestPath & "\" & imageFile
@@ -419,6 +420,7 @@ Partial Module modMain
             currentCount += totalCount
 
         End While
+        dr.Close()
 
         'Dispose of the dispensable.
         cmdSrc.Dispose()
@@ -684,8 +686,8 @@ Partial Module modMain
 
     ''' <summary>
     ''' Copies or moves the pages of one document described by a KPImages row, naming them
-    ''' DocNumber-NNNN under the department and record-date folder. Any exception ends processing of
-    ''' this document with no log entry.
+    ''' DocNumber-NNNN.tif under the department and record-date folder. Any exception ends processing
+    ''' of this document and is logged.
     ''' </summary>
     Public Sub ProcessImagesFromFile(ByVal dr As Odbc.OdbcDataReader,
                                ByVal conDest As SqlClient.SqlConnection,
@@ -788,14 +790,17 @@ Partial Module modMain
                             relImage = imgFile
                         End If
 
+                    ' Each later page is the next plain page file, so page 2 of "0067" is "0068.TIF".
+                    Case Else
+                        relImage = (sourcePage + curPage - 1).ToString.PadLeft(4, "0"c) & ".TIF"
+
                 End Select
 
                 Dim pageImage As New ImagesValidator
 
                 pageImage.setDocID(zDocID)
-                ' Unlike ProcessImagesForAlphaPages, the destination name here has no ".tif"
-                ' extension.
-                imageName = zDocNumber & "-" & curPage.ToString.PadLeft(4, "0"c)
+                ' As in ProcessImagesForAlphaPages, the destination name ends in ".tif".
+                imageName = zDocNumber & "-" & curPage.ToString.PadLeft(4, "0"c) & ".tif"
                 pageImage.setFileName(imageName)
                 pageImage.setPageNumber(curPage)
                 pageImage.setRelativePath(recordDir)
@@ -817,7 +822,7 @@ Partial Module modMain
                         Dim pageImage2 As New ImagesValidator
                         pageImage2.setDocID(zDocID)
                         relImage = imgFile.Substring(0, 4) & ".TIF"
-                        imageName = zDocNumber & "-" & currPage.ToString.PadLeft(4, "0"c)
+                        imageName = zDocNumber & "-" & currPage.ToString.PadLeft(4, "0"c) & ".tif"
                         pageImage2.setFileName(imageName)
                         pageImage2.setPageNumber(currPage)
                         pageImage2.setRelativePath(recordDir)
@@ -833,7 +838,7 @@ Partial Module modMain
                         Dim pageImage3 As New ImagesValidator
                         pageImage3.setDocID(zDocID)
                         relImage = imgFile
-                        imageName = zDocNumber & "-" & currPage.ToString.PadLeft(4, "0"c)
+                        imageName = zDocNumber & "-" & currPage.ToString.PadLeft(4, "0"c) & ".tif"
                         pageImage3.setFileName(imageName)
                         pageImage3.setPageNumber(currPage)
                         pageImage3.setRelativePath(recordDir)
@@ -851,7 +856,7 @@ Partial Module modMain
                 Dim pageImage4 As New ImagesValidator
                 pageImage4.setDocID(zDocID)
                 relImage = imgFile
-                imageName = zDocNumber & "-" & page.ToString.PadLeft(4, "0"c)
+                imageName = zDocNumber & "-" & page.ToString.PadLeft(4, "0"c) & ".tif"
                 pageImage4.setFileName(imageName)
                 pageImage4.setPageNumber(page)
                 pageImage4.setRelativePath(recordDir)
@@ -867,7 +872,7 @@ Partial Module modMain
             End If
 
         Catch ex As Exception
-
+            ConversionLogWriter.LogException(zDocID, zDocNumber, ConversionSections.Images, "Exception occurred converting images from file " & imgFile, ex, EventType.Exception)
         End Try
 
     End Sub

@@ -590,7 +590,7 @@ Partial Module modMain
         Catch ex As Exception
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), _
                                   String.Concat("Exception occurred writing subdivision"), _
-                                  ConversionSections.Customers.ToString(), EventType.Exception.ToString())
+                                  ConversionSections.Subdivisions.ToString(), EventType.Exception.ToString())
         End Try
     End Sub
 
@@ -715,6 +715,12 @@ Partial Module modMain
                 logs.Clear()
             End If
         Catch ex As Exception
+            ' The row's own messages are stored and cleared here too, so the next row does not
+            ' store them again as its own.
+            If logs.Any Then
+                ConversionLogProvider.StoreConversionLogs(logs)
+                logs.Clear()
+            End If
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), _
                                String.Concat("Exception occurred processing customer record for ", sName), _
                                ConversionSections.Customers.ToString(), EventType.Exception.ToString())
@@ -755,7 +761,7 @@ Partial Module modMain
 
     ''' <summary>
     ''' Runs the book vault rows through ProcessBookVault, passing i as the running row number and j
-    ''' as the position within the current block of 1000 rows.
+    ''' as the counter that names each image.
     ''' </summary>
     Public Sub ConvertBookVault(ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection)
         Dim cmdSrc As OleDbCommand = New OleDbCommand
@@ -788,12 +794,7 @@ Partial Module modMain
         While rs.Read
             i += 1
 
-            ' j starts over at every multiple of 1000. At i = 999, j is 999; at i = 1000, j is
-            ' reset and then becomes 1; at i = 1001, j is 2.
-            If i Mod 1000 = 0 Then
-                j = 0
-            End If
-
+            ' j names the image, so it never starts over: at i = 1000, j is 1000.
             j += 1
 
             ProcessBookVault(rs, conDest, cmdDest, i, iTotalRows, j, logs)

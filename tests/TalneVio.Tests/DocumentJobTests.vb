@@ -30,7 +30,8 @@ Public Class DocumentJobTests
     <Fact> Public Sub DocumentsAdd()
         Inst("1, '2001-1', 'DEED', 73000, 3600000, '12', '34', '2', '10.00', '2.50', 'JOHN DOE', '1500', 'LOT 1 BLOCK 2', 'first note'",
              "2, '2001-2', 'MORT', 73001, 0, '', '', '1', NULL, NULL, NULL, '5000', NULL, NULL",
-             "3, '2001-3', 'LIEN', 73002, 0, '', '', '1', '5.00', NULL, NULL, NULL, NULL, NULL")
+             "3, '2001-3', 'LIEN', 73002, 0, '', '', 'x', '5.00', NULL, NULL, NULL, NULL, NULL",
+             "4, '2001-4', 'DEED', 73002, 0, '', '', '1', NULL, NULL, NULL, NULL, NULL, NULL")
         StandIn.Dest("INSERT INTO Departments (Name) VALUES ('Land Records')")
         StandIn.Form().cboDepartments.Text = "Land Records"
         StandIn.Run("Documents")
@@ -62,9 +63,11 @@ Public Class DocumentJobTests
         Assert.True(IsDBNull(m("Consideration")))
         Assert.True(IsDBNull(m("ReceiptID")))
 
-        ' An InstType the mapping lacks refuses the row: logged as Exception with DocID 0 and its number.
+        ' An InstType the mapping lacks refuses the row: logged as Exception with DocID 0 and its number. Its
+        ' page count's log keeps DocID 0 too, not the next document's.
         Assert.Null(DocID("2001-3"))
         Assert.Equal(0, CInt(StandIn.Dest("SELECT DocID FROM ConversionLog WHERE DocNumber = '2001-3' AND ConversionSection = 'Documents' AND Type = 'Exception'")))
+        Assert.Equal(0, CInt(StandIn.Dest("SELECT DocID FROM ConversionLog WHERE DocNumber = '2001-3' AND Type = 'Invalid_Entry'")))
     End Sub
 
     ' Update mode changes the document its conversion key names; a number without a key is logged, not added.

@@ -65,8 +65,10 @@ Public Class ImageJobTests
     <Fact> Public Sub PlatParties()
         StandIn.Dest("INSERT INTO Documents (DepartmentID, DocNumber) VALUES (1, 'I-ABCDEFGHIJKLMNOPQR')")
         StandIn.Dest("INSERT INTO Documents (DepartmentID, DocNumber) VALUES (2, 'I-B')")
-        ' Key3 with spaces and over 18 characters; a row with no name; a document in another department.
+        ' A row with no Key3, first; Key3 with spaces and over 18 characters; a row with no name; a document in
+        ' another department.
         StandIn.LegacyObjects("D1 varchar(100)",
+            "0, 2010, 0, NULL, '', NULL, 'X:\client\Images\Plats\z.tif'",
             "1, 2010, 0, ' JONES ', '', ' ABCDEFGHIJKLMNOPQRSTU ', 'X:\client\Images\Plats\a.tif'",
             "2, 2010, 0, '', '', 'ABCDEFGHIJKLMNOPQR', 'X:\client\Images\Plats\b.tif'",
             "3, 2010, 0, 'BROWN', '', 'B', 'X:\client\Images\Plats\c.tif'")
@@ -144,6 +146,14 @@ Public Class ImageJobTests
             Put(Path.Combine(StandIn.Source, "B12", "0120" & s & ".tif"), "0120" & s)
         Next
         Put(Path.Combine(StandIn.Source, "B12", "0123A.tif"), "0123A")
+        ' Two-page documents whose page has a letter: the raw page's file is page 2, taken once.
+        StandIn.Dest("INSERT INTO Documents (DepartmentID, DocNumber, RecordDateTime, Pages) VALUES (1, 'AP-3', '2015-03-07', 2)")
+        StandIn.Dest("INSERT INTO Documents (DepartmentID, DocNumber, RecordDateTime, Pages) VALUES (1, 'AP-4', '2015-03-07', 2)")
+        StandIn.Dest("INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (4, 1, 'B13', '0130C')")
+        StandIn.Dest("INSERT INTO DocInstruments (DocID, InstrumentID, Book, Page) VALUES (5, 1, 'B13', '0140A')")
+        For Each n In {"0130", "0130C", "0140", "0140A"}
+            Put(Path.Combine(StandIn.Source, "B13", n & ".tif"), n)
+        Next
         StandIn.Form()
         StandIn.Run("Alpha-Page Images")
         Assert.Equal(15, CInt(StandIn.Dest("SELECT COUNT(*) FROM Images WHERE DocID = 1 AND RelativePath = 'Recorder\2015\Mar\07'")))
@@ -156,6 +166,10 @@ Public Class ImageJobTests
         Assert.Equal("0123A", IO.File.ReadAllText(Stored("Birth", "2015", "Mar", "07", "AP-2-0001.tif")))
         Assert.Equal(1, Logged("DocID = 2 AND Type = 'Alpha Pages' AND OriginalValue = '0123A' AND NewValue = '0123'"))
         Assert.Equal(1, Logged("DocID = 3 AND ConversionSection = 'Images-Exception'"))
+        Assert.Equal("0130C", IO.File.ReadAllText(Stored(day.Concat({"AP-3-0002.tif"}).ToArray())))
+        Assert.Equal("0140A", IO.File.ReadAllText(Stored(day.Concat({"AP-4-0002.tif"}).ToArray())))
+        Assert.Equal(4, CInt(StandIn.Dest("SELECT COUNT(*) FROM Images WHERE DocID IN (4, 5)")))
+        Assert.Equal(0, Logged("DocID IN (4, 5) AND Type = 'Page/Image Mismatch'"))
     End Sub
 
     <Fact> Public Sub ImageDataFile()

@@ -93,6 +93,8 @@ Public Class SourceJobTests
             "4, 1, 0, 'ROE RICH', NULL, NULL, 1, NULL, NULL, NULL, 'Debtor', 'D2'",
             "5, 1, 0, 'WIT NESS', NULL, NULL, 1, NULL, NULL, NULL, 'Witness', 'D2'",
             "6, 1, 0, '', NULL, NULL, 1, NULL, NULL, NULL, 'Grantee', 'D2'")
+        ' A name with no character that can be stored gives no party, and its address goes nowhere.
+        StandIn.Query("Legacy", "INSERT INTO Object VALUES (7, 1, 0, @p0, '2 ELM', NULL, 3, 'ELMTOWN', NULL, NULL, 'Grantor', 'D1')", ChrW(&H674E))
         StandIn.Form()
         StandIn.Run("Parties")
         Assert.Equal({d1 & "|DOE JANE|1|1", d1 & "|SMITH JOHN|1|2", d1 & "|FIRST BANK|2|1", d2 & "|ROE RICH|1|1"},
