@@ -125,7 +125,7 @@ Partial Module modMain
 
             ' Same layout as the other overload: department, then year, month name and day
             ' folders.
-            Dim relativPath As String = DeptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
+            Dim relativePath As String = DeptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
 
             Dim pages As Integer = 0
             Dim totalPages As Integer = Val(dr("Pages") & "")
@@ -161,7 +161,7 @@ Partial Module modMain
                     ' Kill raises when no file matches the pattern, which is the normal case on a
                     ' document's first run. That is why the failure is logged and processing goes
                     ' on.
-                    Kill(destPath & relativPath & "\" & DocNumber & "-*")
+                    Kill(destPath & relativePath & "\" & DocNumber & "-*")
                 Catch ex As Exception
                     ConversionLogWriter.LogException(DocID, DocNumber, ConversionSections.Images, String.Format("Exception deleting previous images record (Page: {0}", currentPage.ToString), ex, EventType.Exception)
                 End Try
@@ -179,15 +179,15 @@ Partial Module modMain
                     Dim filePageName As String = DocNumber & "-" & currentPage.ToString().PadLeft(4, "0") & ".tif"
                     imgValidator.setFileName(filePageName)
                     imgValidator.setPageNumber(currentPage)
-                    imgValidator.setRelativePath(relativPath)
+                    imgValidator.setRelativePath(relativePath)
 
                     Dim img As New Image
                     img = imgValidator.Validate()
 
-                    SetAndMoveImages(img, firstPage, destPath & relativPath, conDest, cpymv)
+                    SetAndMoveImages(img, firstPage, destPath & relativePath, conDest, cpymv)
 
                     Try
-                        LoadAndApplyRedactions(conDest, destPath & relativPath & "\" & filePageName, firstPageRelative, currentPage, DocID, DocNumber)
+                        LoadAndApplyRedactions(conDest, destPath & relativePath & "\" & filePageName, firstPageRelative, currentPage, DocID, DocNumber)
                     Catch ex As Exception
                         ConversionLogWriter.LogException(DocID, DocNumber, ConversionSections.Images, String.Format("Exception occurred while applying redactions for image record (Page: {0}", currentPage.ToString), ex, EventType.Exception)
                     End Try
@@ -216,7 +216,7 @@ Partial Module modMain
     End Sub
 
 
-    Public Sub LoadAndApplyRedactions(ByVal conDest As SqlConnection, ByVal fullImagPath As String, ByVal relativeFilePath As String, ByVal currentPage As Integer, ByVal DocID As Integer, ByVal DocNum As String)
+    Public Sub LoadAndApplyRedactions(ByVal conDest As SqlConnection, ByVal fullImagePath As String, ByVal relativeFilePath As String, ByVal currentPage As Integer, ByVal DocID As Integer, ByVal DocNum As String)
 
         Dim sqlCmd As New SqlCommand()
         Dim dp As New SqlDataAdapter()
@@ -264,7 +264,7 @@ Partial Module modMain
 
                 Try
                     If redactions.Count > 0 Then
-                        CSA.ImageRedactions.WriteRedactions(fullImagPath, redactions)
+                        CSA.ImageRedactions.WriteRedactions(fullImagePath, redactions)
                     End If
                 Catch ex As Exception
                     ConversionLogWriter.LogException(DocID, DocNum, ConversionSections.Images, String.Format("Exception occurred while applying redactions for image record"), ex, EventType.Exception)
@@ -287,7 +287,7 @@ Partial Module modMain
     Public Sub SetAndMoveImages(ByVal img As Image, ByVal src As String, ByVal dest As String, ByVal con As SqlConnection, ByVal cpymv As GlobalMethods.CopyOrMoveImage)
         Dim filename As String = img.FileName
         Dim docID As Integer = img.DocID
-        Dim relativPath As String = img.RelativePath
+        Dim relativePath As String = img.RelativePath
         Dim pageNumber As Integer = img.PageNumber
         Dim fName As String = img.FileName
         ' The destination folder is created even when the source file is missing.
@@ -353,7 +353,7 @@ Partial Module modMain
             Dim srcfile As String = count.ToString.PadLeft(8, "0") & ".tif"
 
             Dim docID As Integer = img.DocID
-            Dim relativPath As String = img.RelativePath
+            Dim relativePath As String = img.RelativePath
             Dim pageNumber As Integer = img.PageNumber
             Dim fName As String = img.FileName
             If Directory.Exists(dest) = False Then

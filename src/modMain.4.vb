@@ -89,9 +89,9 @@ Partial Module modMain
             ' result is rounded to the nearest whole second when it is assigned to the Integer.
             recordTime = GetDataField(dr, recordTimeField) / 100
 
-            ' Source dates are day counts from dtSytemStartDate; for example, a day of 10 gives
+            ' Source dates are day counts from dtSystemStartDate; for example, a day of 10 gives
             ' the start date plus 10 days, and the time of day is then added as seconds.
-            recordDateTime = dtSytemStartDate.AddDays(recordDay)
+            recordDateTime = dtSystemStartDate.AddDays(recordDay)
             recordDateTime = recordDateTime.AddSeconds(recordTime)
 
             dv.setRecordingDateTime(CStr(recordDateTime), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, cl)
@@ -101,7 +101,7 @@ Partial Module modMain
             If Not IsDBNull(dr("A17")) AndAlso Not String.IsNullOrEmpty(dr("A17")) Then
                 documentDay = GetDataField(dr, "A17")
                 If documentDay > 0 Then
-                    docDateTime = dtSytemStartDate.AddDays(documentDay)
+                    docDateTime = dtSystemStartDate.AddDays(documentDay)
                     dv.setDocumentDate(CStr(docDateTime), DATE_FORMAT, True, logs, cl)
                 End If
             End If
@@ -112,7 +112,7 @@ Partial Module modMain
                 ' no return date is set.
                 releaseDay = Val(GetDataField(dr, "B5") & "")
                 If releaseDay > 0 Then
-                    releaseDateTime = dtSytemStartDate.AddDays(releaseDay)
+                    releaseDateTime = dtSystemStartDate.AddDays(releaseDay)
                     dv.setDateReturned(CStr(releaseDateTime), DATE_FORMAT, True, logs, cl)
                 End If
             End If
@@ -221,7 +221,7 @@ Partial Module modMain
             If Not IsDBNull(dr("B6")) Then
                 releaseDay = Val(GetDataField(dr, "B6") & "")
                 If releaseDay > 0 Then
-                    releaseDateTime = dtSytemStartDate.AddDays(releaseDay)
+                    releaseDateTime = dtSystemStartDate.AddDays(releaseDay)
                     releaseDate = releaseDateTime.ToShortDateString()
                     dv.setNotes("RELEASE DATE: " & releaseDate, logs, cl)
                 End If

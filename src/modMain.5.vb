@@ -38,7 +38,7 @@ Partial Module modMain
                 If recordNo > 0 Then
                     ' Key3 counts days from the system start date, so 10 gives the start date plus
                     ' 10 days.
-                    recordDate = dtSytemStartDate.AddDays(recordNo)
+                    recordDate = dtSystemStartDate.AddDays(recordNo)
                 End If
             End If
 
@@ -177,7 +177,7 @@ Partial Module modMain
                         Dim birthDate As Integer = Val(row("Key2") & "")
                         studentDOB = String.Empty
                         If birthDate > 0 Then
-                            studentDOB = "DOB: " & dtSytemStartDate.AddDays(birthDate)
+                            studentDOB = "DOB: " & dtSystemStartDate.AddDays(birthDate)
                             ' Keep the name to 54 characters before appending the birth date, so
                             ' the date survives the 70-character cap. A 54-character name plus "
                             ' ", "DOB: " and "3/15/1950" is 69 characters.
@@ -387,7 +387,7 @@ Partial Module modMain
             ' CreationTime is divided by 100, rounded by CInt and added as seconds. A stored
             ' 123456 becomes 1234.56, which rounds to 1235 seconds after the CreationDate day.
             Dim recTime = CInt(Val(dr("CreationTime") & "") / 100)
-            recordDate = dtSytemStartDate.AddDays(recDate)
+            recordDate = dtSystemStartDate.AddDays(recDate)
             recordDate = recordDate.AddSeconds(recTime)
             notes = String.Empty
 

@@ -41,7 +41,7 @@ Partial Module modMain
         Dim number_of_images As Integer
         Dim returnto As String
         Dim returnadd1 As String
-        Dim retun_city As String
+        Dim returncity As String
         Dim returnstate As String
         Dim returnzipcode As String
         Dim instqty As String
@@ -87,10 +87,10 @@ Partial Module modMain
             ' Key3 holds hundredths of a second. For example, 360000 becomes 3600 seconds (one
             ' hour), and the quotient is rounded to whole seconds when it is stored in an Integer.
             nKey3 = Val(drSrcObjs("Key3") & "") / 100
-            ' Key2 counts days from dtSytemStartDate. Days are added first and then the seconds
+            ' Key2 counts days from dtSystemStartDate. Days are added first and then the seconds
             ' from Key3, so Key2 = 10 and Key3 = 360000 give ten days and one hour after that
             ' start.
-            dtRecordDate = dtSytemStartDate.AddDays(nKey2)
+            dtRecordDate = dtSystemStartDate.AddDays(nKey2)
             dtRecordDate = dtRecordDate.AddSeconds(nKey3)
             number_of_images = 0
             If Not IsDBNull(drSrcObjs("imagecount")) Then number_of_images = Val(drSrcObjs("imagecount") & "")
@@ -98,8 +98,8 @@ Partial Module modMain
             If Not IsDBNull(drSrcObjs("A17")) Then returnto = Trim(drSrcObjs("A17"))
             returnadd1 = String.Empty
             If Not IsDBNull(drSrcObjs("A18")) Then returnadd1 = Trim(drSrcObjs("A18"))
-            retun_city = String.Empty
-            If Not IsDBNull(drSrcObjs("A20")) Then retun_city = Trim(drSrcObjs("A20"))
+            returncity = String.Empty
+            If Not IsDBNull(drSrcObjs("A20")) Then returncity = Trim(drSrcObjs("A20"))
             returnstate = String.Empty
             If Not IsDBNull(drSrcObjs("B1")) Then returnstate = Trim(drSrcObjs("B1"))
             returnzipcode = String.Empty
@@ -114,7 +114,7 @@ Partial Module modMain
             doc.DepartmentID = nDepartmentID
             doc.ReturnTo = returnto
             doc.ReturnAdd1 = returnadd1
-            doc.ReturnCity = retun_city
+            doc.ReturnCity = returncity
             doc.ReturnState = returnstate
             doc.ReturnZip = returnzipcode
             doc.Notes = notes
@@ -159,10 +159,10 @@ Partial Module modMain
                 partyId = GlobalMethods.GetNewRecordID(conDest, "Parties")
 
                 ' An address row is written only when at least one of its parts is non-empty.
-                If ((Not String.IsNullOrEmpty(returnadd1)) Or (Not String.IsNullOrEmpty(retun_city)) Or (Not String.IsNullOrEmpty(returnstate)) Or (Not String.IsNullOrEmpty(returnzipcode))) Then
+                If ((Not String.IsNullOrEmpty(returnadd1)) Or (Not String.IsNullOrEmpty(returncity)) Or (Not String.IsNullOrEmpty(returnstate)) Or (Not String.IsNullOrEmpty(returnzipcode))) Then
                     partyAddress = New PartyAddress
                     partyAddress.Address1 = returnadd1
-                    partyAddress.City = retun_city
+                    partyAddress.City = returncity
                     partyAddress.State = returnstate
                     partyAddress.Zip = returnzipcode
                     partyAddress.PartyID = partyId

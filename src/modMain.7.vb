@@ -219,7 +219,7 @@ Partial Module modMain
         ' These dates receive Nothing as their default, unlike the returned date below, which
         ' receives DEFAULT_DATE.
         marLicValidator.setApplicationDate(GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, logTemplate)
-        marLicValidator.setMarrigeDate(GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, logTemplate)
+        marLicValidator.setMarriageDate(GetDataField(dr, ""), DATE_FORMAT, Nothing, True, logs, logTemplate)
         marLicValidator.setCeremonyPerformedBy(GetDataField(dr, ""), True, logs, logTemplate)
         marLicValidator.setCeremonyType(GetDataField(dr, ""), True, logs, logTemplate)
         marLicValidator.setCeremonyCounty(GetDataField(dr, ""), True, logs, logTemplate)
@@ -249,7 +249,7 @@ Partial Module modMain
         marLicValidator.setFiveDayWaiver(GetDataField(dr, ""), logs, logTemplate)
         ' This setter receives no log list or template, so it cannot log problems with the
         ' counseling field.
-        marLicValidator.setHadCounceling(GetDataField(dr, ""))
+        marLicValidator.setHadCounseling(GetDataField(dr, ""))
         marLicValidator.setAreApplicantsRelated(GetDataField(dr, ""), logs, logTemplate)
         marLicValidator.setHowRelated(GetDataField(dr, ""), True, logs, logTemplate)
 
@@ -480,7 +480,7 @@ Partial Module modMain
     End Sub
 
     ''' <summary>
-    ''' Builds up to three witnesses for the license: two of type None and one of type Officient,
+    ''' Builds up to three witnesses for the license: two of type None and one of type Officiant,
     ''' the only one given a title. Each validator's result is kept only when it is not Nothing, and
     ''' the survivors are stored in one call. An exception anywhere discards all three and logs a
     ''' single entry.
@@ -525,7 +525,7 @@ Partial Module modMain
             Dim witnesses3 As New MarriageWitnessesValidator
             witnesses3.setLicenseID(licenseId)
             ' Only the officiant has a distinct type, and only this validator gets a title.
-            witnesses3.setWitnessType(MarriageWitnessesValidator.[Type].Officient)
+            witnesses3.setWitnessType(MarriageWitnessesValidator.[Type].Officiant)
             witnesses3.setFullName(GetDataField(dr, ""), True, logs, logTemplate)
             witnesses3.setStreet(GetDataField(dr, ""), True, logs, logTemplate)
             witnesses3.setCity(GetDataField(dr, ""), True, logs, logTemplate)

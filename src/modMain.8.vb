@@ -25,7 +25,7 @@ Partial Module modMain
             Dim iPartyID As Integer
             Dim odtDataReader As Data.Odbc.OdbcDataReader
             Dim strQuery As String
-            Dim marraigeIDField As String = ""
+            Dim marriageIDField As String = ""
             Dim brideTable As String = ""
             Dim groomTable As String = ""
             ' Passed to cleanText so that any cleanup problem on the license key is logged under
@@ -36,10 +36,10 @@ Partial Module modMain
             }
             ' The key is read from the outer license row and cleaned once, so both party queries
             ' match on the same value.
-            strDocID = cleanText(GetDataField(dr, marraigeIDField), logs, __)
+            strDocID = cleanText(GetDataField(dr, marriageIDField), logs, __)
 
             ' query the table
-            strQuery = "SELECT * FROM " & brideTable & " WHERE " & marraigeIDField & " = ?"
+            strQuery = "SELECT * FROM " & brideTable & " WHERE " & marriageIDField & " = ?"
 
             ' The table and key column are concatenated into the SQL text, but the key value is
             ' bound through the positional ? placeholder. ODBC matches parameters by order, not by
@@ -69,7 +69,7 @@ Partial Module modMain
             odtDataReader.Close()
 
             ' query the table
-            strQuery = "SELECT * FROM " & groomTable & " WHERE " & marraigeIDField & " = ?"
+            strQuery = "SELECT * FROM " & groomTable & " WHERE " & marriageIDField & " = ?"
             ' Only the command text is replaced. The key parameter added for the bride query stays
             ' in the command's Parameters collection, so the groom query binds the same key value.
             odtcmd.CommandText = strQuery
@@ -382,7 +382,7 @@ Partial Module modMain
         Dim dt As New DataTable
         Dim iRecCount As Integer
         Dim strImagesSourcePath As String
-        Dim choosenAction As CopyOrMoveImage
+        Dim chosenAction As CopyOrMoveImage
         Dim logs As List(Of ConversionLog) = New List(Of ConversionLog)
         Dim OK_MI_DIR As String
         OLDCMD.Connection = oldSrcConnection
@@ -402,11 +402,11 @@ Partial Module modMain
         ' Move takes priority if checked, then CopySkip. Any other state, including no radio
         ' button checked, falls through to CopyOverwrite.
         If frmMain.radMove.Checked Then
-            choosenAction = CopyOrMoveImage.Move
+            chosenAction = CopyOrMoveImage.Move
         ElseIf frmMain.radCopySkip.Checked Then
-            choosenAction = CopyOrMoveImage.CopySkip
+            chosenAction = CopyOrMoveImage.CopySkip
         Else
-            choosenAction = CopyOrMoveImage.CopyOverwrite
+            chosenAction = CopyOrMoveImage.CopyOverwrite
         End If
 
         strQuery = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -432,7 +432,7 @@ Partial Module modMain
             ' iCounter is the 1-based position of the current row, passed with the total so the
             ' processor can report progress.
             iCounter = iCounter + 1
-            ProcessImagesForAlphaPages(objReader, sqlDestConnection, MYCMD, strImagesSourcePath, OK_MI_DIR, choosenAction, iCounter, iRecCount, logs, count)
+            ProcessImagesForAlphaPages(objReader, sqlDestConnection, MYCMD, strImagesSourcePath, OK_MI_DIR, chosenAction, iCounter, iRecCount, logs, count)
             count += iPageCount
         End While
         objReader.Close()

@@ -167,8 +167,8 @@ Partial Module modMain
     Private Const marriageCeremonyCountyField = ""
     Private Const marriageCeremonyStateField = ""
     Private Const marriageReturnedDateField = ""
-    Private Const marriageRetunedByField = ""
-    Private Const marriageRetunedByTitleField = ""
+    Private Const marriageReturnedByField = ""
+    Private Const marriageReturnedByTitleField = ""
     Private Const marriageResidenceStreetField = ""
     Private Const marriageResidenceCityField = ""
     Private Const marriageResidenceStateField = ""
@@ -188,7 +188,7 @@ Partial Module modMain
     Private Const marriagePerformedByField = ""
     Private Const marriageTypeField = ""
     Private Const marriageFiveDayWaiverField = ""
-    Private Const marriageHadCouncelingField = ""
+    Private Const marriageHadCounselingField = ""
 
     'Marriage Party 1
     '##########################
@@ -336,17 +336,17 @@ Partial Module modMain
 
     'marriage officiant
     '################
-    Private Const marriageOfficientNameField = ""
-    Private Const marriageOfficientFirstNameField = ""
-    Private Const marriageOfficientLastNameField = ""
-    Private Const marriageOfficientTitleField = ""
-    Private Const marriageOfficientAddressField = ""
-    Private Const marriageOfficientCityField = ""
-    Private Const marriageOfficientCountyField = ""
-    Private Const marriageOfficientStateField = ""
-    Private Const marriageOfficientZipField = ""
-    Private Const marriageOfficientCredentialsField = ""
-    Private Const marriageOfficientPhoneField = ""
+    Private Const marriageOfficiantNameField = ""
+    Private Const marriageOfficiantFirstNameField = ""
+    Private Const marriageOfficiantLastNameField = ""
+    Private Const marriageOfficiantTitleField = ""
+    Private Const marriageOfficiantAddressField = ""
+    Private Const marriageOfficiantCityField = ""
+    Private Const marriageOfficiantCountyField = ""
+    Private Const marriageOfficiantStateField = ""
+    Private Const marriageOfficiantZipField = ""
+    Private Const marriageOfficiantCredentialsField = ""
+    Private Const marriageOfficiantPhoneField = ""
     'SHI(State Historical Images)
     Private Const sHIListingNameFromField = ""
     Private Const sHIListingNameToField = ""
@@ -424,7 +424,7 @@ Partial Module modMain
     Private Const deathCityField = ""
     Private Const deathPlaceField = ""
     Private Const deathCountyField = ""
-    Private Const deathCemetaryField = ""
+    Private Const deathCemeteryField = ""
     Private Const deathPlotField = ""
     Private Const deathOccupationField = ""
     Private Const deathAddressField = ""
@@ -440,7 +440,7 @@ Partial Module modMain
     Friend mDataFile As FileStream
     Friend mDataWriter As StreamWriter
 
-    Private dtSytemStartDate As Date = DateValue("12/28/1800")
+    Private dtSystemStartDate As Date = DateValue("12/28/1800")
     ''' <summary>
     ''' Converts instrument types: every source row of Typ 4 that has a non-empty Key1 becomes one
     ''' instrument in the new system.
@@ -475,7 +475,7 @@ Partial Module modMain
 
         ' Rows arrive ordered by Key1, so instruments are stored in code order.
         While rs.Read
-            PrecessInstruments(rs, conDest)
+            ProcessInstruments(rs, conDest)
         End While
         rs.Close()
         cmdDest.Dispose()
@@ -485,7 +485,7 @@ Partial Module modMain
     ''' Builds, validates and stores one instrument from the current reader row. Messages gathered
     ''' while setting the code and name are stored only when at least one was raised.
     ''' </summary>
-    Private Sub PrecessInstruments(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection)
+    Private Sub ProcessInstruments(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection)
         Dim i As Domain.Instrument                      'Instrument
         Dim logs As New List(Of Domain.ConversionLog)   'Logs to write
         Dim iInstCode As String

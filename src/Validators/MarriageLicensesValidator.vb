@@ -24,7 +24,7 @@ Public Class MarriageLicensesValidator
         d.ApplicationDate = ToDate(value, format, defaultValue, logs, logTemplate, isValid)
     End Sub
 
-    Public Sub setMarrigeDate(ByVal value As String, ByVal format As String, ByVal defaultValue As String, ByRef isValid As Boolean, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
+    Public Sub setMarriageDate(ByVal value As String, ByVal format As String, ByVal defaultValue As String, ByRef isValid As Boolean, ByVal logs As List(Of ConversionLog), ByVal logTemplate As ConversionLog)
         d.MarriageDate = ToDate(value, format, defaultValue, logs, logTemplate, isValid)
     End Sub
 
@@ -146,7 +146,7 @@ Public Class MarriageLicensesValidator
         d.FiveDayWaiver = YesNo(value, logs, logTemplate)
     End Sub
 
-    Public Sub setHadCounceling(ByVal value As String)
+    Public Sub setHadCounseling(ByVal value As String)
         d.HadCounseling = YesNo(value)
     End Sub
 

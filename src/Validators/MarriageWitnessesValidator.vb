@@ -6,7 +6,7 @@ Public Class MarriageWitnessesValidator
 
     Public Enum [Type]
         None
-        Officient
+        Officiant
     End Enum
 
     Public Sub setLicenseID(ByVal value As Integer?)
