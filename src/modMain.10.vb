@@ -19,7 +19,7 @@ Partial Module modMain
 
         Try
 
-            Dim DocNumber1 As String = String.Empty
+            Dim DocNumber As String = String.Empty
             Dim intDepartmentID As Integer
             Dim DeptName As String
             Dim recordDate As Date
@@ -36,9 +36,9 @@ Partial Module modMain
 
 
             cmdDest.CommandText = sqlQuery
-            DocNumber1 = cmdDest.ExecuteScalar()
+            DocNumber = cmdDest.ExecuteScalar()
             cl.DocID = DocID
-            cl.DocNumber = DocNumber1
+            cl.DocNumber = DocNumber
             cl.ConversionSection = ConversionSections.Images.ToString
 
             sqlQuery = "SELECT DepartmentID FROM Documents WHERE DocID = " & DocID
@@ -52,34 +52,34 @@ Partial Module modMain
             ' Escaped backslashes in the format string become literal folder separators.
             ' Department "Dept" and 7 Mar 2015 give "Dept\2015\Mar\07", with the month name taken
             ' from the current culture.
-            Dim deptvar As String = DeptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
+            Dim relativePath As String = DeptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
 
             Dim imgValidator As New ImagesValidator
             imgValidator.setDocID(DocID)
             ' Page 7 gives "<DocNumber>-0007.tif".
-            Dim fileName As String = DocNumber1 & "-" & page.ToString().PadLeft(4, "0") & ".tif"
+            Dim fileName As String = DocNumber & "-" & page.ToString().PadLeft(4, "0") & ".tif"
             imgValidator.setFileName(fileName)
             imgValidator.setPageNumber(page)
-            imgValidator.setRelativePath(deptvar)
+            imgValidator.setRelativePath(relativePath)
 
             Dim img As New Image
             img = imgValidator.Validate()
 
-            Dim historyToken1 As String = String.Empty
-            historyToken1 = GetDataField(dr, "Book")
+            Dim relDir As String = String.Empty
+            relDir = GetDataField(dr, "Book")
 
-            historyToken1 = Cleaner.cleanText(historyToken1, logs, cl)
-            If historyToken1.Contains("\") Then
+            relDir = Cleaner.cleanText(relDir, logs, cl)
+            If relDir.Contains("\") Then
                 ' Only the folder part of Book is kept, including the last backslash. "A\B\c"
                 ' gives "A\B\", and a lone "\" is cleared.
-                historyToken1 = historyToken1.Substring(0, historyToken1.LastIndexOf("\") + 1)
-                If historyToken1.Length = 1 Then
-                    historyToken1 = String.Empty
+                relDir = relDir.Substring(0, relDir.LastIndexOf("\") + 1)
+                If relDir.Length = 1 Then
+                    relDir = String.Empty
                 End If
             End If
-            UpdateStatus("Converting images for doc " & DocNumber1, currentCount, totalCount, False)
-            Dim fullsrc As String = srcPath & historyToken1
-            SetAndMoveImages(img, (fullsrc & "\" & ImageFileName), destPath & deptvar, conDest, cpymv)
+            UpdateStatus("Converting images for doc " & DocNumber, currentCount, totalCount, False)
+            Dim fullsrc As String = srcPath & relDir
+            SetAndMoveImages(img, (fullsrc & "\" & ImageFileName), destPath & relativePath, conDest, cpymv)
         Catch ex As Exception
             ConversionLogWriter.LogException(doc, cl.DocNumber, ConversionSections.Images, String.Format("Exception occurred while converting image record (Page: {0})", page), ex, EventType.Exception)
 
@@ -301,11 +301,11 @@ Partial Module modMain
                 Try
                     ' The source folder is captured before the move so it can be removed once the
                     ' move empties it. GetFiles counts files only, not subfolders.
-                    Dim i As New DirectoryInfo(src.Substring(0, src.LastIndexOf("\")))
+                    Dim srcDir As New DirectoryInfo(src.Substring(0, src.LastIndexOf("\")))
                     ' Move the file 
                     File.Move(src, dest + "\" + fName)
-                    If (i.GetFiles().Count() = 0) Then
-                        i.Delete()
+                    If (srcDir.GetFiles().Count() = 0) Then
+                        srcDir.Delete()
                     End If
 
                 Catch ex As Exception
@@ -319,8 +319,8 @@ Partial Module modMain
                     frmMain.WriteLogEntry(fName + " image file already exists")
                 End Try
             Else
-                Dim destFileAlreadyExists As String = dest + "\" + fName
-                If (File.Exists(destFileAlreadyExists)) Then
+                Dim destFile As String = dest + "\" + fName
+                If (File.Exists(destFile)) Then
                     'FILE ALREADY EXISTS
                     ' Copy the file and overwrite if it exists
                     Try
@@ -377,8 +377,8 @@ Partial Module modMain
                         frmMain.WriteLogEntry(fName + " image file already exists")
                     End Try
                 Else
-                    Dim destFileAlreadyExists As String = dest + "\" + fName
-                    If (File.Exists(destFileAlreadyExists)) Then
+                    Dim destFile As String = dest + "\" + fName
+                    If (File.Exists(destFile)) Then
                         'FILE ALREADY EXISTS
                         ' Copy the file and overwrite if it exists
                         Try

@@ -19,7 +19,7 @@ Partial Module modMain
         Dim bookvaultIDX, parentIDX, numRecordsTravelled As Integer
         Dim resourcePath, resourceGUIDImagePath, gotoPath As String
         Dim sourceImagesFolder As String
-        Dim fileName, extFone, first, second, catalogPageNumber, firstIndexValue, secondIndexValue, idxName As String
+        Dim fileName, first, second, catalogPageNumber, firstIndexValue, secondIndexValue, idxName As String
         Dim relativePath As String
         Dim logicalFileNumber As String
         Dim database As String
@@ -33,10 +33,10 @@ Partial Module modMain
         ' The destination name comes from the counter, not from the source file. For example, 7
         ' gives "0007.tif". PadLeft never truncates, so 12345 gives "12345.tif".
         fileName = file.ToString.PadLeft(4, "0"c) + ".tif"
-        extFone = String.Empty
+        firstIndexValue = String.Empty
         If Not String.IsNullOrEmpty("") Then
             If Not IsDBNull(dr("")) Then
-                extFone = Trim(dr(""))
+                firstIndexValue = Trim(dr(""))
             End If
         End If
         secondIndexValue = String.Empty
@@ -48,11 +48,11 @@ Partial Module modMain
         ' If both values are equal, including both empty, the single value is kept. Two different
         ' non-empty values are joined, so "A" and "B" give "A - B". If only one is present, the
         ' number stays empty.
-        If extFone = secondIndexValue Then
-            logicalFileNumber = extFone
+        If firstIndexValue = secondIndexValue Then
+            logicalFileNumber = firstIndexValue
         Else
-            If Not String.IsNullOrEmpty(extFone) AndAlso Not String.IsNullOrEmpty(secondIndexValue) Then
-                logicalFileNumber = extFone + " - " + secondIndexValue
+            If Not String.IsNullOrEmpty(firstIndexValue) AndAlso Not String.IsNullOrEmpty(secondIndexValue) Then
+                logicalFileNumber = firstIndexValue + " - " + secondIndexValue
             End If
         End If
         relativePath = String.Empty
@@ -239,7 +239,7 @@ Partial Module modMain
         Dim historicalIndexListingIDX, parentIDX, numRecordsTravelled As Integer
         Dim resourcePath, resourceGUIDImagePath, gotoPath As String
         Dim sourceImagesFolder As String
-        Dim fileName, extFone, first, second, catalogPageNumber, firstIndexValue, secondIndexValue, idxName As String
+        Dim fileName, first, second, catalogPageNumber, firstIndexValue, secondIndexValue, idxName As String
         Dim relativePath As String
         Dim logicalFileNumber As String
         Dim database As String
@@ -251,10 +251,10 @@ Partial Module modMain
         Dim pageNumber As Integer
         logicalFileNumber = String.Empty
         fileName = file.ToString.PadLeft(4, "0"c) + ".tif"
-        extFone = String.Empty
+        firstIndexValue = String.Empty
         If Not String.IsNullOrEmpty("") Then
             If Not IsDBNull(dr("")) Then
-                extFone = Trim(dr(""))
+                firstIndexValue = Trim(dr(""))
             End If
         End If
         secondIndexValue = String.Empty
@@ -263,11 +263,11 @@ Partial Module modMain
                 secondIndexValue = Trim(dr(""))
             End If
         End If
-        If extFone = secondIndexValue Then
-            logicalFileNumber = extFone
+        If firstIndexValue = secondIndexValue Then
+            logicalFileNumber = firstIndexValue
         Else
-            If Not String.IsNullOrEmpty(extFone) AndAlso Not String.IsNullOrEmpty(secondIndexValue) Then
-                logicalFileNumber = extFone + " - " + secondIndexValue
+            If Not String.IsNullOrEmpty(firstIndexValue) AndAlso Not String.IsNullOrEmpty(secondIndexValue) Then
+                logicalFileNumber = firstIndexValue + " - " + secondIndexValue
             End If
         End If
         relativePath = String.Empty
@@ -533,15 +533,15 @@ Partial Module modMain
             docValidator.setDepartmentID(departmentID)
 
             'IDs and basic doc fields
-            rawDocNumber = GetDataField(dr, "")
-            ' docNumber keeps the raw value for the image folder below. The log holds the raw
+            docNumber = GetDataField(dr, "")
+            ' rawDocNumber keeps the raw value for the image folder below. The log holds the raw
             ' number while cleanText runs, so cleaning messages carry it, and switches to the
             ' cleaned number afterwards.
-            docNumber = rawDocNumber
-            log.DocNumber = rawDocNumber
-            rawDocNumber = Cleaner.cleanText(rawDocNumber, logs, log)
-            docValidator.setDocNumber(rawDocNumber)
-            log.DocNumber = rawDocNumber
+            rawDocNumber = docNumber
+            log.DocNumber = docNumber
+            docNumber = Cleaner.cleanText(docNumber, logs, log)
+            docValidator.setDocNumber(docNumber)
+            log.DocNumber = docNumber
             ' DEFAULT_DATE is passed as the default for the recording date; the birth and death
             ' dates below pass Nothing instead.
             docValidator.setRecordingDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, log)
@@ -619,7 +619,7 @@ Partial Module modMain
                 ' number.
                 images = attachedImages.Split(Chr(253))
                 'Process the images themselves
-                ProcessBDImages(conDest, docID, "Birth\" + docNumber, images)
+                ProcessBDImages(conDest, docID, "Birth\" + rawDocNumber, images)
             End If
 
         Catch ex As Exception

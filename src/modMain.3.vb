@@ -27,8 +27,8 @@ Partial Module modMain
         Dim bdrecord As ConversionStorage.Domain.BirthAndDeath
         Dim doc As ConversionStorage.Domain.Document
 
-        Dim lastModDateTime As String
-        Dim quantity As String
+        Dim docNumber As String
+        Dim attachedImages As String
         Dim key As String
         Dim arrImages() As String
 
@@ -49,11 +49,11 @@ Partial Module modMain
 
             ' The raw value is kept in key before cleaning because the image folder is named from
             ' the uncleaned text, while the validator's document number uses the cleaned text.
-            lastModDateTime = GetDataField(dr, "")
-            key = lastModDateTime
-            docLog.DocNumber = lastModDateTime
-            lastModDateTime = Cleaner.cleanText(lastModDateTime, logs, docLog)
-            validator.setDocNumber(lastModDateTime)
+            docNumber = GetDataField(dr, "")
+            key = docNumber
+            docLog.DocNumber = docNumber
+            docNumber = Cleaner.cleanText(docNumber, logs, docLog)
+            validator.setDocNumber(docNumber)
             validator.setRecordingDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, docLog)
 
             validator.setFileNumber(GetDataField(dr, ""), logs, docLog)
@@ -155,9 +155,9 @@ Partial Module modMain
             ' The image field holds file names without extension, separated by Chr(253). For
             ' example, A, Chr(253), B gives two names that ProcessBDImages looks up as A.TIF and
             ' B.TIF in the Death\key folder under the source image path.
-            quantity = GetDataField(dr, "")
-            If Not String.IsNullOrEmpty(quantity) Then
-                arrImages = quantity.Split(Chr(253))
+            attachedImages = GetDataField(dr, "")
+            If Not String.IsNullOrEmpty(attachedImages) Then
+                arrImages = attachedImages.Split(Chr(253))
                 ProcessBDImages(conDest, NewDocID, "Death" & "\" & key, arrImages)
             End If
         Catch ex As Exception

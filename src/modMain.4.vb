@@ -415,19 +415,19 @@ Partial Module modMain
         cmdDest.Connection = conDest
 
         Dim department As String
-        Dim sDepartment As String
+        Dim sInstName As String
 
-        Dim iGC As Integer = 0
+        Dim schoolRecordCount As Integer = 0
         department = TalneVio.frmMain.cboDepartments.Text
-        sDepartment = TalneVio.frmMain.cboInstruments.Text
-        Dim instID As Integer = GetInstID(conDest, sDepartment)
+        sInstName = TalneVio.frmMain.cboInstruments.Text
+        Dim instID As Integer = GetInstID(conDest, sInstName)
         Dim departmentId As Integer = GetDepartmentID(conDest, department)
 
         Dim q As String = "SELECT COUNT(*) FROM Object WHERE typ = 28"
         Using c = cmd
             cmd.CommandText = q
             ' Val turns a null count into 0.
-            iGC = Val(cmd.ExecuteScalar & "")
+            schoolRecordCount = Val(cmd.ExecuteScalar & "")
         End Using
 
         cmd.Connection = conSrc
@@ -443,7 +443,7 @@ Partial Module modMain
             ' cnt is the 1-based position of the current row, used for progress.
             cnt = cnt + 1
 
-            ProcessSchoolRecords(dr, conSrc, conDest, cmdDest, instID, departmentId, cnt, iGC, logs)
+            ProcessSchoolRecords(dr, conSrc, conDest, cmdDest, instID, departmentId, cnt, schoolRecordCount, logs)
         End While
         dr.Close()
 

@@ -28,17 +28,17 @@ Partial Module modMain
             'use this for the doc number
             Dim docNumber As String = "S-" & objectId.ToString
             recordId = 0
-            Dim recordNo As Integer = 0
+            Dim recordDay As Integer = 0
 
             ' Used when Key3 is null, zero or negative.
             recordDate = DateValue(defaultRecordDate)
 
             If Not IsDBNull(dr("Key3")) Then
-                recordNo = Val(dr("Key3") & "")
-                If recordNo > 0 Then
+                recordDay = Val(dr("Key3") & "")
+                If recordDay > 0 Then
                     ' Key3 counts days from the system start date, so 10 gives the start date plus
                     ' 10 days.
-                    recordDate = dtSystemStartDate.AddDays(recordNo)
+                    recordDate = dtSystemStartDate.AddDays(recordDay)
                 End If
             End If
 
@@ -48,11 +48,11 @@ Partial Module modMain
             Dim key2 As String = String.Empty
             If Not IsDBNull(dr("Key2")) Then key2 = Trim(dr("Key2"))
 
-            Dim subject As String = String.Empty
-            If Not IsDBNull(dr("A10")) Then subject = Trim(dr("A10"))
+            Dim schoolYear As String = String.Empty
+            If Not IsDBNull(dr("A10")) Then schoolYear = Trim(dr("A10"))
 
-            Dim classification As String = String.Empty
-            If Not IsDBNull(dr("A9")) Then classification = Trim(dr("A9"))
+            Dim childCount As String = String.Empty
+            If Not IsDBNull(dr("A9")) Then childCount = Trim(dr("A9"))
 
             Dim notesSchool As String = String.Empty
             If Not String.IsNullOrEmpty(key1) Then notesSchool = "School: " & key1
@@ -64,19 +64,19 @@ Partial Module modMain
                     notesSchool &= key2
                 End If
             End If
-            If Not String.IsNullOrEmpty(subject) Then
+            If Not String.IsNullOrEmpty(schoolYear) Then
                 If Not String.IsNullOrEmpty(notesSchool) Then
-                    notesSchool &= Environment.NewLine & "Year: " & subject
+                    notesSchool &= Environment.NewLine & "Year: " & schoolYear
                 Else
-                    notesSchool &= "Year: " & subject
+                    notesSchool &= "Year: " & schoolYear
                 End If
             End If
             ' A Children line is added unless A9 is empty or "0".
-            If Not String.IsNullOrEmpty(classification) AndAlso classification <> "0" Then
+            If Not String.IsNullOrEmpty(childCount) AndAlso childCount <> "0" Then
                 If Not String.IsNullOrEmpty(notesSchool) Then
-                    notesSchool &= Environment.NewLine & "Children: " & classification
+                    notesSchool &= Environment.NewLine & "Children: " & childCount
                 Else
-                    notesSchool &= "Children: " & classification
+                    notesSchool &= "Children: " & childCount
                 End If
             End If
 
@@ -128,9 +128,9 @@ Partial Module modMain
                     'add parties
                     'add school1
                     If Not String.IsNullOrEmpty(school1) Then
-                        Dim partyListDoI As Party
-                        partyListDoI = New Party
-                        With partyListDoI
+                        Dim schoolParty As Party
+                        schoolParty = New Party
+                        With schoolParty
                             .DocumentID = recordId
                             .PartyName = school1
                             .PartyType = 1
@@ -138,19 +138,19 @@ Partial Module modMain
                             ' school1.
                             .SortOrder = GetPartySort(conDest, recordId, 1) + 1
                         End With
-                        Parties.StoreParty(partyListDoI)
+                        Parties.StoreParty(schoolParty)
                     End If
                     'add school2
                     If Not String.IsNullOrEmpty(school2) Then
-                        Dim partyListDoI As Party
-                        partyListDoI = New Party
-                        With partyListDoI
+                        Dim schoolParty As Party
+                        schoolParty = New Party
+                        With schoolParty
                             .DocumentID = recordId
                             .PartyName = school2
                             .PartyType = 1
                             .SortOrder = GetPartySort(conDest, recordId, 1) + 1
                         End With
-                        Parties.StoreParty(partyListDoI)
+                        Parties.StoreParty(schoolParty)
                     End If
 
                     'add students as grantees
@@ -171,7 +171,7 @@ Partial Module modMain
                     adp.Fill(tbl)
 
                     For Each row In tbl.Rows
-                        Dim gtr As Party
+                        Dim studentParty As Party
                         Dim studentName, studentDOB As String
                         studentName = row("Key1") & ""
                         Dim birthDate As Integer = Val(row("Key2") & "")
@@ -194,8 +194,8 @@ Partial Module modMain
                         ' A blank name with a birth date still passes, and becomes a party holding
                         ' only the DOB text.
                         If Not String.IsNullOrEmpty(studentName) Then
-                            gtr = New Party
-                            With gtr
+                            studentParty = New Party
+                            With studentParty
                                 .DocumentID = recordId
                                 .PartyName = studentName
                                 .PartyType = 2
@@ -203,7 +203,7 @@ Partial Module modMain
                                 ' the same document.
                                 .SortOrder = GetPartySort(conDest, recordId, 2) + 1
                             End With
-                            Parties.StoreParty(gtr)
+                            Parties.StoreParty(studentParty)
                         End If
                     Next
 
@@ -329,8 +329,8 @@ Partial Module modMain
         Dim recordDate As Date
         Dim dtDoc As Document
         Dim dtDoI As DocumentInstrument
-        Dim dat, fileName, notes, notesMap As String
-        Dim imageFilePath, error_type As String
+        Dim docNumber, subPath, notes, imageFileName As String
+        Dim imageFilePath, updateMode As String
         Dim folderInfo As DirectoryInfo
         Dim deedKey As ConversionKey
 
@@ -372,14 +372,14 @@ Partial Module modMain
             deedPage = String.Empty
             deedBook = String.Empty
             recordId = 0
-            dat = String.Empty
-            'dat must contain the Type 1 Sub 3 (key3) field
+            docNumber = String.Empty
+            'docNumber must contain the Type 1 Sub 3 (key3) field
             If Not IsDBNull(dr("Key3")) Then
-                dat = Trim(dr("Key3"))
-                dat = "I-" & dat
-                ' An empty dat means Key3 was null. Numbers are capped at 20 characters, including
+                docNumber = Trim(dr("Key3"))
+                docNumber = "I-" & docNumber
+                ' An empty docNumber means Key3 was null. Numbers are capped at 20 characters, including
                 ' the "I-" prefix.
-                If dat.Length > 20 Then dat = dat.Substring(0, 20)
+                If docNumber.Length > 20 Then docNumber = docNumber.Substring(0, 20)
             End If
 
             'set rec date
@@ -419,16 +419,16 @@ Partial Module modMain
                 End If
             End If
 
-            Dim e9 = String.Empty
+            Dim e1 = String.Empty
             If Not IsDBNull(dr("E1")) Then
-                e9 = Trim(dr("E1"))
-                If Not String.IsNullOrEmpty(e9) Then
-                    e9 = "NOTES: " & e9
+                e1 = Trim(dr("E1"))
+                If Not String.IsNullOrEmpty(e1) Then
+                    e1 = "NOTES: " & e1
                     'add to notes
                     If Not String.IsNullOrEmpty(notes) Then
-                        notes &= Environment.NewLine & e9
+                        notes &= Environment.NewLine & e1
                     Else
-                        notes &= e9
+                        notes &= e1
                     End If
                 End If
             End If
@@ -448,62 +448,62 @@ Partial Module modMain
                 End If
             End If
 
-            fileName = String.Empty
-            notesMap = String.Empty
+            subPath = String.Empty
+            imageFileName = String.Empty
             If Not IsDBNull(dr("D1")) Then
-                fileName = Trim(dr("D1"))
+                subPath = Trim(dr("D1"))
                 ' Drop the first three characters, then the "client\Images\Plats\" part, leaving
                 ' the path under the plat folder. The LIKE filter guarantees D1 is long enough for
                 ' this Substring, which runs outside the Try. For example,
                 ' "X:\client\Images\Plats\Sub\m1.tif" becomes "Sub\m1.tif".
-                fileName = fileName.Substring(3, fileName.Length - 3)
-                fileName = fileName.Replace("client\Images\Plats\", "")
+                subPath = subPath.Substring(3, subPath.Length - 3)
+                subPath = subPath.Replace("client\Images\Plats\", "")
             End If
 
             'determine folder for any subfolders stored in d1
-            If fileName.Contains("\") Then
-                ' Split into the file name and its subfolder. "Sub\m1.tif" gives notesMap "m1.tif"
-                ' and fileName "Sub\", while a bare "m1.tif" leaves fileName empty.
-                notesMap = fileName.Substring(fileName.LastIndexOf("\") + 1, fileName.Length - (fileName.LastIndexOf("\") + 1))
-                fileName = fileName.Substring(0, fileName.Length - notesMap.Length)
+            If subPath.Contains("\") Then
+                ' Split into the file name and its subfolder. "Sub\m1.tif" gives imageFileName "m1.tif"
+                ' and subPath "Sub\", while a bare "m1.tif" leaves subPath empty.
+                imageFileName = subPath.Substring(subPath.LastIndexOf("\") + 1, subPath.Length - (subPath.LastIndexOf("\") + 1))
+                subPath = subPath.Substring(0, subPath.Length - imageFileName.Length)
             Else
-                notesMap = fileName
-                fileName = ""
+                imageFileName = subPath
+                subPath = ""
             End If
 
             'find the image file path from the source selected
             imageFilePath = frmMain.txtSrcImages.Text & String.Empty
-            ' Root and subfolder each get a trailing "\" so notesMap can be appended directly. An
+            ' Root and subfolder each get a trailing "\" so imageFileName can be appended directly. An
             ' empty root with no subfolder leaves the path empty, so the file is looked for
             ' relative to the working directory.
             If Not String.IsNullOrEmpty(imageFilePath) AndAlso Not imageFilePath.EndsWith("\") Then imageFilePath &= "\"
-            imageFilePath &= fileName
+            imageFilePath &= subPath
             If Not String.IsNullOrEmpty(imageFilePath) AndAlso Not imageFilePath.EndsWith("\") Then imageFilePath &= "\"
 
-            error_type = String.Empty
+            updateMode = String.Empty
             If frmMain.radAddDocs.Checked Then
-                error_type = "Add Records"
+                updateMode = "Add Records"
             Else
-                error_type = "Update Records"
+                updateMode = "Update Records"
             End If
 
             'check the file 
             Dim cl As New ConversionLog
             With cl
-                .DocNumber = dat
+                .DocNumber = docNumber
                 .ConversionSection = ConversionSections.Documents.ToString
             End With
 
             ' A missing image file creates no document and is logged as File_Not_Found.
             Try
                 'check for source image(s)
-                If File.Exists(imageFilePath & notesMap) Then
+                If File.Exists(imageFilePath & imageFileName) Then
                     'add the record
-                    If error_type = "Add Records" Then
-                        UpdateStatus("Creating Plat Map doc " & dat, False)
+                    If updateMode = "Add Records" Then
+                        UpdateStatus("Creating Plat Map doc " & docNumber, False)
                         dtDoc = New Document
                         With dtDoc
-                            .DocNumber = dat
+                            .DocNumber = docNumber
                             .RecordDateTime = recordDate
                             .DepartmentID = dept
                             .Notes = notes
@@ -519,7 +519,7 @@ Partial Module modMain
                             deedKey = New ConversionKey
                             With deedKey
                                 .DocID = recordId
-                                .DocumentID = dat
+                                .DocumentID = docNumber
                                 ' Unlike the school keys, plat keys record the department name
                                 ' chosen on the form.
                                 .Department = frmMain.cboDepartments.Text
@@ -537,7 +537,7 @@ Partial Module modMain
                             End With
                             DocumentInstruments.StoreDocumentInstrument(dtDoI)
 
-                            InsertEventLogs(conDest, recordId, dat, 1, 0)
+                            InsertEventLogs(conDest, recordId, docNumber, 1, 0)
 
                             'copy the images to the dest storage folders
                             folderInfo = New DirectoryInfo(imageFilePath)
@@ -545,12 +545,12 @@ Partial Module modMain
                             ' document and key are kept either way.
                             If Directory.Exists(imageFilePath) Then
                                 'process and create image records
-                                processPlatImages(dr, departmentName, conDest, cmdDest, imageFilePath, notesMap, resImage, imageMode, 0, 0, importedList, recordId, imageCount, imageCount)
+                                processPlatImages(dr, departmentName, conDest, cmdDest, imageFilePath, imageFileName, resImage, imageMode, 0, 0, importedList, recordId, imageCount, imageCount)
                             End If
                         Else
                             'find existing doc and update the file assignments
-                            UpdateStatus("Updating images for Plat Map doc " & dat, False)
-                            recordId = GetPlatDocId(conDest, dat)
+                            UpdateStatus("Updating images for Plat Map doc " & docNumber, False)
+                            recordId = GetPlatDocId(conDest, docNumber)
                             If recordId > 0 Then
                                 ' Existing image records for the document are deleted before
                                 ' processPlatImages adds them again, so this order must hold.
@@ -566,22 +566,22 @@ Partial Module modMain
                                 currFolderInfo = New DirectoryInfo(imageFilePath)
                                 If Directory.Exists(imageFilePath) Then
                                     'process and create image records
-                                    processPlatImages(dr, currDocDept, conDest, cmdDest, imageFilePath, notesMap, resImage, imageMode, 0, 0, importedList, recordId, imageCount, imageCount)
+                                    processPlatImages(dr, currDocDept, conDest, cmdDest, imageFilePath, imageFileName, resImage, imageMode, 0, 0, importedList, recordId, imageCount, imageCount)
                                 End If
                             Else
                                 'write a log
-                                WriteConversionLog(0, cl.DocNumber, dat, "Plat Map", "Unable to find existing docId for Plat Map", "No DocID found", "Unable to find document docId to do image updates", ConversionSections.Documents.ToString, EventType.Invalid_Entry.ToString)
+                                WriteConversionLog(0, cl.DocNumber, docNumber, "Plat Map", "Unable to find existing docId for Plat Map", "No DocID found", "Unable to find document docId to do image updates", ConversionSections.Documents.ToString, EventType.Invalid_Entry.ToString)
                             End If
                         End If
                     End If
                 Else
                     'write a log
-                    WriteConversionLog(0, cl.DocNumber, dat, "Plat Map", "Unable to find images Plat Map", "No Image found", imageFilePath & notesMap, ConversionSections.Documents.ToString, EventType.File_Not_Found.ToString)
+                    WriteConversionLog(0, cl.DocNumber, docNumber, "Plat Map", "Unable to find images Plat Map", "No Image found", imageFilePath & imageFileName, ConversionSections.Documents.ToString, EventType.File_Not_Found.ToString)
                 End If
 
             Catch ex As Exception
                 'write a log
-                WriteConversionLog(0, cl.DocNumber, dat, "Plat Map", "Unable to find existing docId for Plat Map", "Exception Processing Plat Maps", ex.ToString, ConversionSections.Documents.ToString, EventType.Exception.ToString)
+                WriteConversionLog(0, cl.DocNumber, docNumber, "Plat Map", "Unable to find existing docId for Plat Map", "Exception Processing Plat Maps", ex.ToString, ConversionSections.Documents.ToString, EventType.Exception.ToString)
             End Try
 
         End While

@@ -10,23 +10,23 @@ Partial Module modMain
 
     Public Sub ConvertVitals(ByVal conSrc As OleDbConnection, ByVal conDest As SqlConnection)
         Dim cmdSrc As New OleDbCommand, cmdDest As New SqlCommand, sSQL As String
-        Dim CopyOrMoveImage As GlobalMethods.CopyOrMoveImage
+        Dim imageMode As GlobalMethods.CopyOrMoveImage
         Dim logs As New List(Of ConversionLog)
         cmdDest.Connection = conDest
-        Dim sInstIndex As String = frmMain.cboInstruments.Text
+        Dim sInstName As String = frmMain.cboInstruments.Text
         Dim sDeptName As String = frmMain.cboDepartments.Text
-        Dim nInstIndex As Integer = GetInstID(conDest, sInstIndex)
+        Dim nInstID As Integer = GetInstID(conDest, sInstName)
         Dim nDepartmentID As Integer
 
         nDepartmentID = GlobalMethods.GetDepartmentID(conDest, sDeptName)
         ' The image mode comes from the radio buttons, and overwriting is used when neither move
         ' nor copy-skip is chosen.
         If frmMain.radMove.Checked Then
-            CopyOrMoveImage = GlobalMethods.CopyOrMoveImage.Move
+            imageMode = GlobalMethods.CopyOrMoveImage.Move
         ElseIf frmMain.radCopySkip.Checked Then
-            CopyOrMoveImage = GlobalMethods.CopyOrMoveImage.CopySkip
+            imageMode = GlobalMethods.CopyOrMoveImage.CopySkip
         Else
-            CopyOrMoveImage = GlobalMethods.CopyOrMoveImage.CopyOverwrite
+            imageMode = GlobalMethods.CopyOrMoveImage.CopyOverwrite
         End If
 
         sSQL = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
@@ -44,9 +44,9 @@ Partial Module modMain
         Dim returncity As String
         Dim returnstate As String
         Dim returnzipcode As String
-        Dim instqty As String
+        Dim sDocNumber As String
         Dim doc As Document
-        Dim _start As Integer
+        Dim imageIndex As Integer
         Dim new_image_name As String
         Dim datasource_path As String
         Dim grantee As String
@@ -77,10 +77,10 @@ Partial Module modMain
             sPage = String.Empty
             grantor = String.Empty
             nDocID = 0
-            instqty = String.Empty
+            sDocNumber = String.Empty
             ' B15 becomes the document number and the source key in the conversion key, and later
             ' steps find the document by it.
-            If Not IsDBNull(drSrcObjs("B15")) Then instqty = Trim(drSrcObjs("B15"))
+            If Not IsDBNull(drSrcObjs("B15")) Then sDocNumber = Trim(drSrcObjs("B15"))
             ' Appending "" turns a DBNull into an empty string, so Val returns 0 instead of
             ' throwing, and a missing Key2 means day 0.
             nKey2 = Val(drSrcObjs("Key2") & "")
@@ -109,7 +109,7 @@ Partial Module modMain
             If Not IsDBNull(drSrcObjs("A1")) Then grantee = Trim(drSrcObjs("A1"))
 
             doc = New Document
-            doc.DocNumber = instqty
+            doc.DocNumber = sDocNumber
             doc.RecordDateTime = dtRecordDate
             doc.DepartmentID = nDepartmentID
             doc.ReturnTo = returnto
@@ -119,8 +119,8 @@ Partial Module modMain
             doc.ReturnZip = returnzipcode
             doc.Notes = notes
             doc.Pages = number_of_images
-            sBook = drSrcObjs("A3")
-            sPage = drSrcObjs("A2")
+            sPage = drSrcObjs("A3")
+            sBook = drSrcObjs("A2")
 
             ' The key, instrument, event log and parties are written only when the insert reports
             ' a row. Otherwise nDocID stays 0 for the image step below.
@@ -131,20 +131,20 @@ Partial Module modMain
 
                 conkey = New ConversionKey
                 conkey.DocID = nDocID
-                conkey.DocumentID = instqty
+                conkey.DocumentID = sDocNumber
                 conkey.Department = frmMain.cboDepartments.Text
                 conkey.AttachmentID = String.Empty
                 ConversionKeyProvider.StoreConversionKey(conkey)
 
                 documentinst = New DocumentInstrument
-                documentinst.InstrumentId = nInstIndex
+                documentinst.InstrumentId = nInstID
                 documentinst.DocumentId = nDocID
-                documentinst.Book = sPage
-                documentinst.Page = sBook
+                documentinst.Book = sBook
+                documentinst.Page = sPage
                 DocumentInstruments.StoreDocumentInstrument(documentinst)
 
 
-                GlobalMethods.InsertEventLogs(conDest, nDocID, instqty, 1, 0)
+                GlobalMethods.InsertEventLogs(conDest, nDocID, sDocNumber, 1, 0)
 
                 ' The return-to name is stored as the type 1 party with sort 1. Grantors added
                 ' later by ConvertParties get sort numbers after the ones already present.
@@ -183,15 +183,15 @@ Partial Module modMain
             ' path relative to the working folder.
             If Not String.IsNullOrEmpty(datasource_path) AndAlso Not datasource_path.EndsWith("\") Then datasource_path += "\"
             ' Each document's images are expected in a subfolder named after its A2 value.
-            datasource_path += sPage & "\"
+            datasource_path += sBook & "\"
             Dim dir As New DirectoryInfo(datasource_path)
             If Directory.Exists(datasource_path) Then
-                For _start = 0 To number_of_images - 1
+                For imageIndex = 0 To number_of_images - 1
                     ' The A3 value is the starting number of the run. For example, A3 = 12 with
                     ' three images gives 0012.tif, 0013.tif and 0014.tif here.
-                    num = Val(sBook & "") + _start
+                    num = Val(sPage & "") + imageIndex
                     new_image_name = num.ToString.PadLeft(4, "0") & ".tif"
-                    ProcessImagesOnly(drSrcObjs, sDeptName, conDest, cmdDest, datasource_path, new_image_name, sDestImgPath, CopyOrMoveImage, 0, 0, logs, nDocID, 0, 0)
+                    ProcessImagesOnly(drSrcObjs, sDeptName, conDest, cmdDest, datasource_path, new_image_name, sDestImgPath, imageMode, 0, 0, logs, nDocID, 0, 0)
                 Next
             End If
         End While

@@ -67,7 +67,7 @@ Partial Module modMain
             count += 1
             ' The returned license id is held in a local and then dropped; the loop carries on
             ' whether or not the record converted.
-            Dim docID As Nullable(Of Integer) = CInt(ProcessMarriageLicense(drSrc, conDest, count, iTotal, logs))
+            Dim licenseID As Nullable(Of Integer) = CInt(ProcessMarriageLicense(drSrc, conDest, count, iTotal, logs))
         Loop
         drSrc.Close()
 
@@ -84,7 +84,7 @@ Partial Module modMain
     ''' stored.
     ''' </summary>
     Public Function ProcessMarriageLicense(ByVal dr As Odbc.OdbcDataReader, ByVal conDest As SqlConnection, ByVal count As Integer, ByVal total As Integer, ByVal logs As List(Of ConversionLog)) As String
-        Dim documentValidator As New MarriageLicensesValidator
+        Dim licenseValidator As New MarriageLicensesValidator
         Dim iDocID As Integer = 0
         Dim docNumToLog As String = String.Empty
         Dim iLicenseID As Nullable(Of Integer)
@@ -105,7 +105,7 @@ Partial Module modMain
             ' turned into a string; a value of 42 becomes "42" before cleaning.
             licNewNum = CInt(getDataFieldAsInteger(dr, ""))
             licNewNum = Cleaner.cleanText(licNewNum, logs, defaultLogParams)
-            documentValidator.setLicenseNumber(licNewNum)
+            licenseValidator.setLicenseNumber(licNewNum)
 
             ' Set before any date or field setter runs, so every log those setters create through
             ' the template already carries the document number.
@@ -115,7 +115,7 @@ Partial Module modMain
 
             ' The recorded date goes to the license validator, while the next call gives the
             ' document validator its own recording date-time from the row.
-            documentValidator.setRecordedDate(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, defaultLogParams)
+            licenseValidator.setRecordedDate(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, defaultLogParams)
 
             'Document Validator
             docValidator.setRecordingDateTime(GetDataField(dr, ""), DATE_FORMAT_TIME, DEFAULT_DATE, True, logs, defaultLogParams)
@@ -154,10 +154,10 @@ Partial Module modMain
             ' Replaces the validator created at the top of this method with a new one that
             ' ProcessMainMarriageValidator fills from the row; the later Validate call uses this
             ' returned instance.
-            documentValidator = ProcessMainMarriageValidator(dr, iDocID, conDest, defaultLogParams, logs)
+            licenseValidator = ProcessMainMarriageValidator(dr, iDocID, conDest, defaultLogParams, logs)
 
             Dim license As New Domain.MarriageLicense
-            license = documentValidator.Validate
+            license = licenseValidator.Validate
 
             ' The store call takes a list, so the single license is wrapped in a one-element list.
             DataController.MarriageLicense.StoreLicenses(New List(Of Domain.MarriageLicense) From {license})
@@ -286,7 +286,7 @@ Partial Module modMain
     Public Sub processBridePartyOneData(ByVal dr As Odbc.OdbcDataReader, ByVal conDest As SqlConnection, ByVal iDocID As Integer, ByVal docNumToLog As String,
                                         ByVal logTemplate As ConversionLog, ByVal logs As List(Of ConversionLog), ByVal licenseId As Nullable(Of Integer))
         Dim marriageParties As New List(Of Domain.MarriageParty)
-        Dim marriagePartiesIdsAll As New List(Of Domain.MarriagePartyParent)
+        Dim brideParents As New List(Of Domain.MarriagePartyParent)
         Try
             Dim marrPartyValidator As New MarriagePartiesValidator
             marrPartyValidator.setLicenseID(licenseId)
@@ -343,7 +343,7 @@ Partial Module modMain
 
             Dim marriagePartyParentsF As New Domain.MarriagePartyParent
             marriagePartyParentsF = marrPartyParentValidatorF.Validate
-            marriagePartiesIdsAll.Add(marriagePartyParentsF)
+            brideParents.Add(marriagePartyParentsF)
 
             Dim marrPartyParentValidatorM As New MarriagePartyParentsValidator
             marrPartyParentValidatorM.setPartyID(marriagePartyID)
@@ -353,12 +353,12 @@ Partial Module modMain
 
             Dim marriagePartyParentsM As New Domain.MarriagePartyParent
             marriagePartyParentsM = marrPartyParentValidatorM.Validate
-            marriagePartiesIdsAll.Add(marriagePartyParentsM)
+            brideParents.Add(marriagePartyParentsM)
 
             ' Both parents are always added above, so this check only matters if that changes;
             ' both rows go to the store in a single call.
-            If marriagePartiesIdsAll.Any Then
-                DataController.MarriagePartyParent.StoreMarriagePartyParents(marriagePartiesIdsAll)
+            If brideParents.Any Then
+                DataController.MarriagePartyParent.StoreMarriagePartyParents(brideParents)
             End If
         Catch ex As Exception
             ' DocID and DocNumber come from the parameters, because the template is not copied
@@ -387,7 +387,7 @@ Partial Module modMain
                                         ByVal logTemplate As ConversionLog, ByVal logs As List(Of ConversionLog), ByVal licenseId As Nullable(Of Integer))
 
         Dim marriageParties2 As New List(Of Domain.MarriageParty)
-        Dim marriagePartiesIdsAll2 As New List(Of Domain.MarriagePartyParent)
+        Dim groomParents As New List(Of Domain.MarriagePartyParent)
         Try
             Dim marrPartyValidator2 As New MarriagePartiesValidator
             marrPartyValidator2.setLicenseID(licenseId)
@@ -443,7 +443,7 @@ Partial Module modMain
 
             Dim marriagePartyParentF As New Domain.MarriagePartyParent
             marriagePartyParentF = marrPartyParentValidatorF.Validate
-            marriagePartiesIdsAll2.Add(marriagePartyParentF)
+            groomParents.Add(marriagePartyParentF)
 
             Dim marrPartyParentValidatorM As New MarriagePartyParentsValidator
             marrPartyParentValidatorM.setPartyID(marriagePartyID2)
@@ -454,11 +454,11 @@ Partial Module modMain
 
             Dim marriagePartyParentM As New Domain.MarriagePartyParent
             marriagePartyParentM = marrPartyParentValidatorM.Validate
-            marriagePartiesIdsAll2.Add(marriagePartyParentM)
+            groomParents.Add(marriagePartyParentM)
 
             ' Like the bride step, both parents always reach this call and are stored together.
-            If marriagePartiesIdsAll2.Any Then
-                DataController.MarriagePartyParent.StoreMarriagePartyParents(marriagePartiesIdsAll2)
+            If groomParents.Any Then
+                DataController.MarriagePartyParent.StoreMarriagePartyParents(groomParents)
             End If
         Catch ex As Exception
             Dim currentLog = New ConversionLog

@@ -22,7 +22,7 @@ Partial Module modMain
             Dim odta As New Odbc.OdbcDataAdapter
             Dim strDocID As String
             Dim iRecCount As Integer
-            Dim iPartyID As Integer
+            Dim iPartyCount As Integer
             Dim odtDataReader As Data.Odbc.OdbcDataReader
             Dim strQuery As String
             Dim marriageIDField As String = ""
@@ -31,12 +31,12 @@ Partial Module modMain
             ' Passed to cleanText so that any cleanup problem on the license key is logged under
             ' the Marriage section. The Catch block declares its own entry with the same name in a
             ' separate scope.
-            Dim __ As New ConversionLog With {
+            Dim keyLogTemplate As New ConversionLog With {
                     .ConversionSection = ConversionSections.Marriage.ToString
             }
             ' The key is read from the outer license row and cleaned once, so both party queries
             ' match on the same value.
-            strDocID = cleanText(GetDataField(dr, marriageIDField), logs, __)
+            strDocID = cleanText(GetDataField(dr, marriageIDField), logs, keyLogTemplate)
 
             ' query the table
             strQuery = "SELECT * FROM " & brideTable & " WHERE " & marriageIDField & " = ?"
@@ -55,16 +55,16 @@ Partial Module modMain
             iRecCount = dt.Rows.Count
             ' Party numbering restarts for each side, so the first bride and the first groom both
             ' get count 1.
-            iPartyID = 0
+            iPartyCount = 0
             odtDataReader = odtcmd.ExecuteReader
 
             ' loop the readers
             While (odtDataReader.Read())
-                iPartyID += 1
+                iPartyCount += 1
                 ' ProcessMarriageParties returns the new party's destination id, or 0 when storing
                 ' the party threw; the parents are stored only for a stored party.
-                Dim i As Integer = ProcessMarriageParties(odtDataReader, conDest, iPartyID, iRecCount, logs, licenseId, MarriagePartiesValidator.Type.Bride)
-                If i > 0 Then ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyID, iRecCount, logs, i)
+                Dim i As Integer = ProcessMarriageParties(odtDataReader, conDest, iPartyCount, iRecCount, logs, licenseId, MarriagePartiesValidator.Type.Bride)
+                If i > 0 Then ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyCount, iRecCount, logs, i)
             End While
             odtDataReader.Close()
 
@@ -77,15 +77,15 @@ Partial Module modMain
             dt.Clear()
             odta.Fill(dt)
             iRecCount = dt.Rows.Count
-            iPartyID = 0
+            iPartyCount = 0
             odtDataReader = odtcmd.ExecuteReader
 
             ' loop the readers
             While (odtDataReader.Read())
-                iPartyID += 1
+                iPartyCount += 1
 
-                Dim i As Integer = ProcessMarriageParties(odtDataReader, conDest, iPartyID, iRecCount, logs, licenseId, MarriagePartiesValidator.Type.Groom)
-                If i > 0 Then ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyID, iRecCount, logs, i)
+                Dim i As Integer = ProcessMarriageParties(odtDataReader, conDest, iPartyCount, iRecCount, logs, licenseId, MarriagePartiesValidator.Type.Groom)
+                If i > 0 Then ProcessMarriagePartiesParents(odtDataReader, conDest, iPartyCount, iRecCount, logs, i)
             End While
 
             odtDataReader.Close()
@@ -96,7 +96,7 @@ Partial Module modMain
             ' The entry carries the caller's document id and number so the failure can be traced
             ' to its license. Original and new values are empty because no single field is
             ' involved.
-            Dim __ As New ConversionLog With {
+            Dim currentLog As New ConversionLog With {
                     .DocID = iDocID,
                     .DocNumber = docNumToLog,
                     .OriginalValue = String.Empty,
@@ -107,7 +107,7 @@ Partial Module modMain
                     .ConversionSection = ConversionSections.Parties.ToString(),
                     .Type = EventType.Exception.ToString()
                 }
-            logs.Add(__)
+            logs.Add(currentLog)
         Finally
             conParties.Close()
         End Try
@@ -253,7 +253,7 @@ Partial Module modMain
         Catch ex As Exception
             ' iDocID and strDocNum still hold their initial 0 and empty string here, because
             ' nothing in this method assigns them.
-            Dim __ As New ConversionLog With {
+            Dim currentLog As New ConversionLog With {
                     .DocID = iDocID,
                     .DocNumber = strDocNum,
                     .OriginalValue = String.Empty,
@@ -264,7 +264,7 @@ Partial Module modMain
                     .ConversionSection = ConversionSections.Parties.ToString(),
                     .Type = EventType.Exception.ToString()
                 }
-            logs.Add(__)
+            logs.Add(currentLog)
         End Try
         ' Reached only after an exception, because the Return inside Try skips this on success.
         ' Logs queued by the setters for a stored party therefore stay in the list until
@@ -289,7 +289,7 @@ Partial Module modMain
             .ConversionSection = ConversionSections.Marriage.ToString()
         }
         Dim conversionLogPrimary As ConversionLog = primaryLog
-        Dim parentser As New List(Of ConversionStorage.Domain.MarriagePartyParent)
+        Dim parents As New List(Of ConversionStorage.Domain.MarriagePartyParent)
         Try
             ' Setting up 
             Dim validator As New MarriagePartyParentsValidator()
@@ -316,7 +316,7 @@ Partial Module modMain
             Dim p As New ConversionStorage.Domain.MarriagePartyParent
             p = validator.Validate
 
-            parentser.Add(p)
+            parents.Add(p)
 
             ' A separate validator is used for the father so no value set on the mother can carry
             ' over, although both read from the same source row.
@@ -340,12 +340,12 @@ Partial Module modMain
             Dim p2 As New ConversionStorage.Domain.MarriagePartyParent
             p2 = validator2.Validate()
 
-            parentser.Add(p2)
+            parents.Add(p2)
             ' The two records are stored together only after both have validated, so a failure
             ' while building the father also leaves the mother unstored.
-            ConversionStorage.DataController.MarriagePartyParent.StoreMarriagePartyParents(parentser)
+            ConversionStorage.DataController.MarriagePartyParent.StoreMarriagePartyParents(parents)
         Catch ex As Exception
-            Dim __ As New ConversionLog With {
+            Dim currentLog As New ConversionLog With {
                     .DocID = iDocID,
                     .DocNumber = strDocNum,
                     .OriginalValue = String.Empty,
@@ -356,7 +356,7 @@ Partial Module modMain
                     .ConversionSection = ConversionSections.Parties.ToString(),
                     .Type = EventType.Exception.ToString()
                 }
-            logs.Add(__)
+            logs.Add(currentLog)
         End Try
         ' This flush also writes any field logs left in the list by ProcessMarriageParties for the
         ' same row, since that method skips its own flush on success.
@@ -374,8 +374,8 @@ Partial Module modMain
         ' Reads each legacy document with its book and page from the OleDb source, in
         ' document-number order. Each row goes to ProcessImagesForAlphaPages together with the
         ' source image folder, the destination images folder and the user's copy or move choice.
-        Dim OLDCMD As New OleDb.OleDbCommand
-        Dim MYCMD As New SqlClient.SqlCommand
+        Dim oldSrcCommand As New OleDb.OleDbCommand
+        Dim sqlDestCommand As New SqlClient.SqlCommand
         Dim strQuery As String
         Dim objReader As OleDb.OleDbDataReader
         Dim odta As New OleDb.OleDbDataAdapter
@@ -384,9 +384,9 @@ Partial Module modMain
         Dim strImagesSourcePath As String
         Dim chosenAction As CopyOrMoveImage
         Dim logs As List(Of ConversionLog) = New List(Of ConversionLog)
-        Dim OK_MI_DIR As String
-        OLDCMD.Connection = oldSrcConnection
-        MYCMD.Connection = sqlDestConnection
+        Dim strImagesDestPath As String
+        oldSrcCommand.Connection = oldSrcConnection
+        sqlDestCommand.Connection = sqlDestConnection
         ' Clears the module-level warning flag so a warning from an earlier run does not carry
         ' into this one.
         mWarning = False
@@ -410,36 +410,36 @@ Partial Module modMain
         End If
 
         strQuery = "SELECT OptionValue FROM Options WHERE OptionKey = 'resource_path'"
-        MYCMD.CommandText = strQuery
+        sqlDestCommand.CommandText = strQuery
         ' The destination's resource_path option plus \Images\ gives the target folder; for
         ' example, C:\Res becomes C:\Res\Images\. If no option row exists, ExecuteScalar returns
         ' Nothing and the & operator yields just \Images\.
-        OK_MI_DIR = MYCMD.ExecuteScalar & "\Images\"
+        strImagesDestPath = sqlDestCommand.ExecuteScalar & "\Images\"
         ' Joins documents to their instrument rows, so a document with several instrument rows is
         ' processed once per row. Only documents recorded before a fixed cutoff are included.
         strQuery = "SELECT Documents.DocId, Documents.DocNumber, Documents.Pages, DocInstruments.Book, DocInstruments.Page, Documents.RecordDateTime from Documents, DocInstruments where DocInstruments.DocId = Documents.DocId and Documents.RecordDateTime < '2016-05-18'    order by Documents.DocNumber"
-        OLDCMD.CommandText = strQuery
-        odta.SelectCommand = OLDCMD
+        oldSrcCommand.CommandText = strQuery
+        odta.SelectCommand = oldSrcCommand
         ' As in the marriage code, the fill only provides the total row count, and the rows are
         ' then streamed again through ExecuteReader.
         odta.Fill(dt)
         iRecCount = dt.Rows.Count
         Dim iCounter As Integer = 0
-        objReader = OLDCMD.ExecuteReader
+        objReader = oldSrcCommand.ExecuteReader
         Dim iPageCount As Integer
         Dim count As Integer
         While objReader.Read()
             ' iCounter is the 1-based position of the current row, passed with the total so the
             ' processor can report progress.
             iCounter = iCounter + 1
-            ProcessImagesForAlphaPages(objReader, sqlDestConnection, MYCMD, strImagesSourcePath, OK_MI_DIR, chosenAction, iCounter, iRecCount, logs, count)
+            ProcessImagesForAlphaPages(objReader, sqlDestConnection, sqlDestCommand, strImagesSourcePath, strImagesDestPath, chosenAction, iCounter, iRecCount, logs, count)
             count += iPageCount
         End While
         objReader.Close()
         ' Only the commands are disposed. Both connections were passed in and remain open for the
         ' caller to close.
-        OLDCMD.Dispose()
-        MYCMD.Dispose()
+        oldSrcCommand.Dispose()
+        sqlDestCommand.Dispose()
     End Sub
 
 End Module

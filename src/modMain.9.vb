@@ -338,9 +338,9 @@ Partial Module modMain
         Dim totalCount As Integer, currentCount As Integer
         Dim cmdSrc As New OleDb.OleDbCommand, cmdDest As New SqlClient.SqlCommand
         Dim adpSrc As New OleDb.OleDbDataAdapter, dr As OleDb.OleDbDataReader, dt As New DataTable
-        Dim cmpMove As CopyOrMoveImage
-        Dim deptCount As Integer
-        Dim ldzFn As Boolean
+        Dim copyMove As CopyOrMoveImage
+        Dim rowNumber As Integer
+        Dim needsTrailingSlash As Boolean
         Dim sourcePath As String, destPath As String
         Dim cmdString As String
         Dim currentPath As String = ""
@@ -360,15 +360,15 @@ Partial Module modMain
         ' folder path. An empty path stays empty.
         If (String.IsNullOrEmpty(sourcePath) OrElse sourcePath.EndsWith("\")) = True Then
 
-            ldzFn = False
+            needsTrailingSlash = False
 
         Else
 
-            ldzFn = True
+            needsTrailingSlash = True
 
         End If
 
-        If ldzFn = True Then
+        If needsTrailingSlash = True Then
 
             sourcePath = sourcePath & "\"
 
@@ -376,13 +376,13 @@ Partial Module modMain
 
         'Set the copy or move enumeration.
         If frmMain.radMove.Checked = True Then
-            cmpMove = CopyOrMoveImage.Move
+            copyMove = CopyOrMoveImage.Move
         Else
             If frmMain.radCopySkip.Checked = True Then
-                cmpMove = CopyOrMoveImage.CopySkip
+                copyMove = CopyOrMoveImage.CopySkip
             Else
                 '.. default to save if something went screwy.
-                cmpMove = CopyOrMoveImage.CopyOverwrite
+                copyMove = CopyOrMoveImage.CopyOverwrite
             End If
         End If
 
@@ -403,17 +403,17 @@ Partial Module modMain
         adpSrc.Fill(dt)
         Dim count As Integer = dt.Rows.Count()
 
-        deptCount = 0
+        rowNumber = 0
         'Execute a data reader query.
         dr = cmdSrc.ExecuteReader
 
         While dr.Read()
 
-            deptCount += 1
+            rowNumber += 1
 
 
-            ' deptCount is the 1-based position of this row, shown against count in the status.
-            ProcessImages(dr, conDest, cmdDest, sourcePath, destPath, cmpMove, deptCount, count, logs, currentCount)
+            ' rowNumber is the 1-based position of this row, shown against count in the status.
+            ProcessImages(dr, conDest, cmdDest, sourcePath, destPath, copyMove, rowNumber, count, logs, currentCount)
 
             currentFolder = currentPath
 
@@ -549,11 +549,11 @@ Partial Module modMain
 
         Dim cmdText As New Odbc.OdbcCommand, cmdDest As New SqlClient.SqlCommand
         Dim adpText As New Odbc.OdbcDataAdapter, dr As Odbc.OdbcDataReader, dt As New DataTable
-        Dim cmpMove As CopyOrMoveImage
-        Dim deptCount As Integer
-        Dim ldzFn As Boolean
+        Dim copyMove As CopyOrMoveImage
+        Dim rowNumber As Integer
+        Dim needsTrailingSlash As Boolean
         Dim sourcePath As String, destPath As String
-        Dim imageText As String, imageTextPath As String
+        Dim docNumber As String, imageTextPath As String
         Dim cmdString As String
         Dim recbook As String, rowCount As Integer
         Dim recPage As String, recImage As String, recImage4 As String
@@ -570,15 +570,15 @@ Partial Module modMain
 
         If (String.IsNullOrEmpty(sourcePath) OrElse sourcePath.EndsWith("\")) = True Then
 
-            ldzFn = False
+            needsTrailingSlash = False
 
         Else
 
-            ldzFn = True
+            needsTrailingSlash = True
 
         End If
 
-        If ldzFn = True Then
+        If needsTrailingSlash = True Then
 
             sourcePath = sourcePath & "\"
 
@@ -586,13 +586,13 @@ Partial Module modMain
 
         'Set the copy or move enumeration.
         If frmMain.radMove.Checked = True Then
-            cmpMove = CopyOrMoveImage.Move
+            copyMove = CopyOrMoveImage.Move
         Else
             If frmMain.radCopySkip.Checked = True Then
-                cmpMove = CopyOrMoveImage.CopySkip
+                copyMove = CopyOrMoveImage.CopySkip
             Else
                 '.. default to save if something went screwy.
-                cmpMove = CopyOrMoveImage.CopyOverwrite
+                copyMove = CopyOrMoveImage.CopyOverwrite
             End If
         End If
 
@@ -610,13 +610,13 @@ Partial Module modMain
         adpText.Fill(dt)
         rowCount = dt.Rows.Count()
 
-        deptCount = 0
-        Dim Page As Integer = 0
+        rowNumber = 0
+        Dim docID As Integer = 0
         recbook = ""
         recPage = ""
         recImage = ""
         recImage4 = ""
-        imageText = ""
+        docNumber = ""
         imageTextPath = frmMain.txtSrcImages.Text
 
         'Execute a data reader query.
@@ -627,9 +627,9 @@ Partial Module modMain
 
         While dr.Read()
 
-            deptCount += 1
+            rowNumber += 1
 
-            Page = 0
+            docID = 0
             recbook = CStr(dr("Book"))
             recPage = CStr(dr("Page"))
             ' The Page column must have at least four characters.
@@ -645,33 +645,33 @@ Partial Module modMain
             ' that finds nothing, the lookup is retried with the full page text.
             cmdDest.Parameters.AddWithValue("@Page", recImage4)
 
-            Page = CInt(Val(cmdDest.ExecuteScalar() & ""))
+            docID = CInt(Val(cmdDest.ExecuteScalar() & ""))
 
-            If Page = 0 Then
+            If docID = 0 Then
 
                 cmdString = "SELECT DocID FROM DocInstruments WHERE Book = @Book AND Page = @Page"
                 cmdDest.CommandText = cmdString
                 cmdDest.Parameters("@Page").Value = recPage
 
-                Page = CInt(Val(cmdDest.ExecuteScalar() & ""))
+                docID = CInt(Val(cmdDest.ExecuteScalar() & ""))
 
             End If
 
             cmdDest.Parameters.Clear()
 
             pageCount = 0
-            ' If neither lookup matched, Page is 0 and both queries below run with DocID 0.
-            cmdString = "SELECT Pages FROM Documents WHERE DocID = " & Page
+            ' If neither lookup matched, docID is 0 and both queries below run with DocID 0.
+            cmdString = "SELECT Pages FROM Documents WHERE DocID = " & docID
             cmdDest.CommandText = cmdString
 
             pageCount = CInt(Val(cmdDest.ExecuteScalar & ""))
 
-            cmdString = "SELECT DocNumber FROM Documents WHERE DocID = " & Page
+            cmdString = "SELECT DocNumber FROM Documents WHERE DocID = " & docID
             cmdDest.CommandText = cmdString
 
-            imageText = CStr((cmdDest.ExecuteScalar & ""))
+            docNumber = CStr((cmdDest.ExecuteScalar & ""))
 
-            WriteConversionLog(Page, imageText, recPage, recImage4, String.Empty, imageTextPath & "\" & recbook & "\" & recImage, "Extra page in document record. Check to see if this belongs in place of another image attached.", "Images-Extra", "Extra Pages")
+            WriteConversionLog(docID, docNumber, recPage, recImage4, String.Empty, imageTextPath & "\" & recbook & "\" & recImage, "Extra page in document record. Check to see if this belongs in place of another image attached.", "Images-Extra", "Extra Pages")
 
         End While
 
