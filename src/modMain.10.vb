@@ -257,8 +257,7 @@ Partial Module modMain
                     red.x = CInt(x)
                     red.y = CInt(y)
 
-                    Dim redaction As CSA.Redaction = red
-                    redactions.Add(redaction)
+                    redactions.Add(red)
 
                 End While
 

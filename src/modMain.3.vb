@@ -264,7 +264,7 @@ Partial Module modMain
                         ' -1 and the whole folder name is used.
                         fNumber = srcFolder.Substring(srcFolder.IndexOf("\") + 1, srcFolder.Length - (srcFolder.IndexOf("\") + 1))
                         Dim fileNameFull As String
-                        fileNameFull = (fNumber & "-" & f.ToString.PadLeft(4, "0"c) & ".tif").ToString()
+                        fileNameFull = fNumber & "-" & f.ToString.PadLeft(4, "0"c) & ".tif"
 
                         'Update Image instance with multi tif page number and new file name'
                         imgValidator = New ImagesValidator
@@ -284,7 +284,7 @@ Partial Module modMain
                     Dim fNumber As String
                     fNumber = srcFolder.Substring(srcFolder.IndexOf("\") + 1, srcFolder.Length - (srcFolder.IndexOf("\") + 1))
                     Dim fileNameFull As String
-                    fileNameFull = (fNumber & "-" & (pageRange).ToString.PadLeft(4, "0"c) & ".tif").ToString()
+                    fileNameFull = fNumber & "-" & (pageRange).ToString.PadLeft(4, "0"c) & ".tif"
 
                     'Update Image instance with page number and new file name'
                     imgValidator = New ImagesValidator

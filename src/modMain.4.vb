@@ -193,8 +193,7 @@ Partial Module modMain
                     ' Val returns 0 for blank or non-numeric text, so no note is written for those
                     ' values.
                     If Val(amount & "") > 0 Then
-                        Dim note1 As String = "Amount: " & amount
-                        dv.setNotes(note1, logs, cl)
+                        dv.setNotes("Amount: " & amount, logs, cl)
                     End If
                 End If
             End If

@@ -456,8 +456,7 @@ Partial Module modMain
             theLog.Comment = "Exception occurred writing party record"
             theLog.ConversionSection = GlobalMethods.ConversionSections.Parties.ToString
             theLog.Type = GlobalMethods.EventType.Exception.ToString
-            Dim cnvLog As ConversionLog = theLog
-            logs.Add(cnvLog)
+            logs.Add(theLog)
         End Try
         ' Logs are written after every row and the list is emptied, so each call flushes its own
         ' entries.

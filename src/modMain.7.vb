@@ -48,10 +48,7 @@ Partial Module modMain
         cmdSrc.Connection = conSrc
         cmdDest.Connection = conDest
 
-        Dim sMainFile As String
-
-        sMainFile = "SELECT * FROM "
-        cmdSrc.CommandText = sMainFile
+        cmdSrc.CommandText = "SELECT * FROM "
         da.SelectCommand = cmdSrc
         ' The table is filled only so its row count can serve as the progress total; the rows
         ' themselves are read again below through a forward-only reader.
@@ -103,7 +100,7 @@ Partial Module modMain
 
             ' The license number is read as an integer, and the Integer result is then implicitly
             ' turned into a string; a value of 42 becomes "42" before cleaning.
-            licNewNum = CInt(getDataFieldAsInteger(dr, ""))
+            licNewNum = getDataFieldAsInteger(dr, "")
             licNewNum = Cleaner.cleanText(licNewNum, logs, defaultLogParams)
             licenseValidator.setLicenseNumber(licNewNum)
 

@@ -127,15 +127,13 @@ Partial Module modMain
         Dim validator As New MarriagePartiesValidator()
         Dim iDocID As Integer = 0
         Dim strDocNum As String = String.Empty
-        Dim party_id As Integer
 
         ' Conversion Primary Log for reporting errors/exceptions
-        Dim primaryLog As New ConversionLog With {
-             .ConversionSection = ConversionSections.Marriage.ToString()
-        }
         ' Every setter that takes a log list reports into this one template, so all problems from
         ' one party row share the Marriage section.
-        Dim conversionLogPrimary As ConversionLog = primaryLog
+        Dim conversionLogPrimary As New ConversionLog With {
+             .ConversionSection = ConversionSections.Marriage.ToString()
+        }
         Try
             Dim v As Boolean
 
@@ -247,9 +245,7 @@ Partial Module modMain
 
             ' The id read back here is what the caller passes to ProcessMarriagePartiesParents as
             ' the parents' partyID.
-            party_id = GetNewRecordID(conDest, "MarriageParties")
-
-            Return party_id
+            Return GetNewRecordID(conDest, "MarriageParties")
         Catch ex As Exception
             ' iDocID and strDocNum still hold their initial 0 and empty string here, because
             ' nothing in this method assigns them.
@@ -285,10 +281,9 @@ Partial Module modMain
         Dim iDocID As Integer = 0
         Dim strDocNum As String = String.Empty
         ' Conversion Primary Log for reporting errors/exceptions
-        Dim primaryLog As New ConversionLog With {
+        Dim conversionLogPrimary As New ConversionLog With {
             .ConversionSection = ConversionSections.Marriage.ToString()
         }
-        Dim conversionLogPrimary As ConversionLog = primaryLog
         Dim parents As New List(Of ConversionStorage.Domain.MarriagePartyParent)
         Try
             ' Setting up 

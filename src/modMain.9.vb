@@ -398,7 +398,7 @@ Partial Module modMain
 
         cmdSrc.CommandText = cmdString
 
-        adpSrc.SelectCommand = CType(cmdSrc, OleDb.OleDbCommand)
+        adpSrc.SelectCommand = cmdSrc
 
         adpSrc.Fill(dt)
         Dim count As Integer = dt.Rows.Count()
@@ -606,7 +606,7 @@ Partial Module modMain
 
         cmdText.CommandText = cmdString
 
-        adpText.SelectCommand = CType(cmdText, Odbc.OdbcCommand)
+        adpText.SelectCommand = cmdText
         adpText.Fill(dt)
         rowCount = dt.Rows.Count()
 
@@ -750,7 +750,7 @@ Partial Module modMain
             recordDir = deptName & "\" & Format(recordDate, "yyyy\\MMM\\dd")
 
             relDir = ""
-            relDir = CStr(GetDataField(dr, "Book"))
+            relDir = GetDataField(dr, "Book")
 
             'fix up relative image path
             relDir = Cleaner.cleanText(relDir, logs, controlLog)
@@ -771,7 +771,7 @@ Partial Module modMain
                 ' imgFile must have at least four characters. Its prefix gives the plain page file
                 ' name, for example "0067A.TIF" gives "0067".
                 Dim pageStarter As String = imgFile.Substring(0, 4)
-                Dim sourcePage As Integer = CInt(Val(CStr(pageStarter) & ""))
+                Dim sourcePage As Integer = CInt(Val(pageStarter))
 
                 Dim isFirstImage As Boolean = False
 

@@ -512,7 +512,7 @@ Partial Module modMain
             Instruments.StoreInstrument(i)
         Catch ex As Exception
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), _
-                               String.Concat("Exception occurred writing instrument"), _
+                               "Exception occurred writing instrument", _
                                ConversionSections.Instruments.ToString(), EventType.Exception.ToString())
         End Try
     End Sub
@@ -551,7 +551,6 @@ Partial Module modMain
     ''' </summary>
     Public Sub ProcessSubdivisions(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection)
         Dim logs As New List(Of Domain.ConversionLog)
-        Dim localRef As String
         Dim sSubdivName As String
 
         Dim sv As New SubdivisionsValidator
@@ -574,8 +573,7 @@ Partial Module modMain
         End If
 
         sv.setSubdivisionName(sSubdivName)
-        localRef = String.Empty
-        sv.setSubdivisionCode(localRef)
+        sv.setSubdivisionCode(String.Empty)
         If Not String.IsNullOrEmpty(sSubdivName) Then
             Dim s As Domain.Subdivision = sv.Validate
             InsertSubdivision(s)
@@ -589,7 +587,7 @@ Partial Module modMain
             Subdivisions.StoreSubdivision(s)
         Catch ex As Exception
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), _
-                                  String.Concat("Exception occurred writing subdivision"), _
+                                  "Exception occurred writing subdivision", _
                                   ConversionSections.Subdivisions.ToString(), EventType.Exception.ToString())
         End Try
     End Sub
@@ -738,7 +736,7 @@ Partial Module modMain
 
         Catch ex As Exception
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), _
-                               String.Concat("Exception occurred writing customer record"), _
+                               "Exception occurred writing customer record", _
                                ConversionSections.Customers.ToString(), EventType.Exception.ToString())
             Return Nothing
         End Try
@@ -754,7 +752,7 @@ Partial Module modMain
             Return GetNewRecordID(con, "PartyLookups")
         Catch ex As Exception
             WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException IsNot Nothing, ex.InnerException.ToString(), String.Empty), _
-                               String.Concat("Exception occurred writing party lookup record"), _
+                               "Exception occurred writing party lookup record", _
                                ConversionSections.Lookups.ToString(), EventType.Exception.ToString())
         End Try
     End Function
