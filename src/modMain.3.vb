@@ -119,7 +119,7 @@ Partial Module modMain
                 'insert document instrument record
                 docInstrument = validator.ValidateDocInstrument(NewDocID)
                 ConversionStorage.DataController.DocumentInstruments.StoreDocumentInstrument(docInstrument)
-                InsertEventLogs(conDest, NewDocID, docLog.DocNumber, 1, 0)
+                InsertEventLogs(conDest, NewDocID, docLog.DocNumber, EventID.Success, 0)
             End If
 
             ' Issues gathered so far are stamped with the DocID (0 if the insert failed), stored

@@ -320,7 +320,7 @@ Partial Module modMain
                     DataController.DocumentInstruments.StoreDocumentInstrument(dvInst)
 
                     'insert log
-                    InsertEventLogs(conDest, docId, cl.DocNumber, 1, 0)
+                    InsertEventLogs(conDest, docId, cl.DocNumber, EventID.Success, 0)
 
                     If fee1 > 0 Then
                         InsertFees(conDest, newReceiptId, docId, dvInst.InstrumentId, fee1)

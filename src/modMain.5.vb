@@ -121,7 +121,7 @@ Partial Module modMain
                     End With
                     DocumentInstruments.StoreDocumentInstrument(dtDoI)
 
-                    InsertEventLogs(conDest, recordId, docNumber, 1, 0)
+                    InsertEventLogs(conDest, recordId, docNumber, EventID.Success, 0)
                 End If
 
                 If recordId > 0 Then
@@ -133,10 +133,10 @@ Partial Module modMain
                         With schoolParty
                             .DocumentID = recordId
                             .PartyName = school1
-                            .PartyType = 1
+                            .PartyType = PartiesValidator.PartyType.Grantor
                             ' Appends after any type 1 parties already stored, so school2 follows
                             ' school1.
-                            .SortOrder = GetPartySort(conDest, recordId, 1) + 1
+                            .SortOrder = GetPartySort(conDest, recordId, PartiesValidator.PartyType.Grantor) + 1
                         End With
                         Parties.StoreParty(schoolParty)
                     End If
@@ -147,8 +147,8 @@ Partial Module modMain
                         With schoolParty
                             .DocumentID = recordId
                             .PartyName = school2
-                            .PartyType = 1
-                            .SortOrder = GetPartySort(conDest, recordId, 1) + 1
+                            .PartyType = PartiesValidator.PartyType.Grantor
+                            .SortOrder = GetPartySort(conDest, recordId, PartiesValidator.PartyType.Grantor) + 1
                         End With
                         Parties.StoreParty(schoolParty)
                     End If
@@ -198,10 +198,10 @@ Partial Module modMain
                             With studentParty
                                 .DocumentID = recordId
                                 .PartyName = studentName
-                                .PartyType = 2
+                                .PartyType = PartiesValidator.PartyType.Grantee
                                 ' Students are type 2 and are numbered after earlier students on
                                 ' the same document.
-                                .SortOrder = GetPartySort(conDest, recordId, 2) + 1
+                                .SortOrder = GetPartySort(conDest, recordId, PartiesValidator.PartyType.Grantee) + 1
                             End With
                             Parties.StoreParty(studentParty)
                         End If
@@ -277,7 +277,7 @@ Partial Module modMain
                 With dtPI
                     .DocumentID = recordId
                     .PartyName = partyName
-                    .PartyType = 1
+                    .PartyType = PartiesValidator.PartyType.Grantor
                     ' Sort order is always 1, whatever parties the document already holds.
                     .SortOrder = 1
                 End With
@@ -537,7 +537,7 @@ Partial Module modMain
                             End With
                             DocumentInstruments.StoreDocumentInstrument(dtDoI)
 
-                            InsertEventLogs(conDest, recordId, docNumber, 1, 0)
+                            InsertEventLogs(conDest, recordId, docNumber, EventID.Success, 0)
 
                             'copy the images to the dest storage folders
                             folderInfo = New DirectoryInfo(imageFilePath)

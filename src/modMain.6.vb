@@ -144,14 +144,14 @@ Partial Module modMain
                 DocumentInstruments.StoreDocumentInstrument(documentinst)
 
 
-                GlobalMethods.InsertEventLogs(conDest, nDocID, sDocNumber, 1, 0)
+                GlobalMethods.InsertEventLogs(conDest, nDocID, sDocNumber, EventID.Success, 0)
 
                 ' The return-to name is stored as the type 1 party with sort 1. Grantors added
                 ' later by ConvertParties get sort numbers after the ones already present.
                 partyGrantor = New Party
                 partyGrantor.DocumentID = nDocID
                 partyGrantor.PartyName = returnto
-                partyGrantor.PartyType = 1
+                partyGrantor.PartyType = PartiesValidator.PartyType.Grantor
                 partyGrantor.SortOrder = 1
                 Parties.StoreParty(partyGrantor)
                 ' The ID is read right after storing the return-to party and before the grantee
@@ -172,7 +172,7 @@ Partial Module modMain
                 partyGrantee = New Party
                 partyGrantee.DocumentID = nDocID
                 partyGrantee.PartyName = grantee
-                partyGrantee.PartyType = 2
+                partyGrantee.PartyType = PartiesValidator.PartyType.Grantee
                 partyGrantee.SortOrder = 1
                 Parties.StoreParty(partyGrantee)
             End If
@@ -344,7 +344,7 @@ Partial Module modMain
         While drSrc.Read
             currentCount += 1
             ' Grantor-side roles (Grantor, Issued Against, Debtor) are stored as type 1.
-            ProcessParties(drSrc, conDest, PartiesValidator.PartyType.Grantor, currentCount, TotalCount, 1, logs)
+            ProcessParties(drSrc, conDest, PartiesValidator.PartyType.Grantor, currentCount, TotalCount, PartiesValidator.PartyType.Grantor, logs)
         End While
         drSrc.Close()
 
@@ -361,7 +361,7 @@ Partial Module modMain
         While drSrc.Read
             currentCount += 1
             ' Grantee-side roles (Grantee, Lienholder, Secured Party) are stored as type 2.
-            ProcessParties(drSrc, conDest, PartiesValidator.PartyType.Grantee, currentCount, TotalCount, 2, logs)
+            ProcessParties(drSrc, conDest, PartiesValidator.PartyType.Grantee, currentCount, TotalCount, PartiesValidator.PartyType.Grantee, logs)
         End While
         drSrc.Close()
 
