@@ -135,7 +135,7 @@ Partial Module modMain
              .ConversionSection = ConversionSections.Marriage.ToString()
         }
         Try
-            Dim v As Boolean
+            Dim bHasFelonyConviction As Boolean
 
             ' The license id may be Nothing and is passed through as is. The type marks whether
             ' this row is stored as the bride or the groom.
@@ -198,13 +198,13 @@ Partial Module modMain
             validator.setDOB(GetDataField(dr, ""))
             validator.setDateEnded(GetDataField(dr, ""))
 
-            Dim fieldValue As String = cleanText(GetDataField(dr, ""), logs, conversionLogPrimary)
+            Dim strHasFelonyConviction As String = cleanText(GetDataField(dr, ""), logs, conversionLogPrimary)
             ' Yes/no flags arrive as text, and only the exact values Y, Yes, T or True count as
             ' true. Under default binary string comparison, "y", "yes", "N" or an empty field all
             ' become False. For example, "Yes" gives True and "Yes " with a trailing space gives
             ' False unless cleanText removes the space.
-            v = (fieldValue = "Y" Or fieldValue = "Yes" Or fieldValue = "T" Or fieldValue = "True")
-            validator.setHasFelonyConviction(v)
+            bHasFelonyConviction = (strHasFelonyConviction = "Y" Or strHasFelonyConviction = "Yes" Or strHasFelonyConviction = "T" Or strHasFelonyConviction = "True")
+            validator.setHasFelonyConviction(bHasFelonyConviction)
 
             Dim strIsFirstMarriage As String = cleanText(GetDataField(dr, ""), logs, conversionLogPrimary)
             Dim bIsFirstMarriage As Boolean = (strIsFirstMarriage = "Y" Or strIsFirstMarriage = "Yes" Or strIsFirstMarriage = "T" Or strIsFirstMarriage = "True")

@@ -488,17 +488,17 @@ Partial Module modMain
     Private Sub ProcessInstruments(ByVal dr As OleDbDataReader, ByVal conDest As SqlConnection)
         Dim i As Domain.Instrument                      'Instrument
         Dim logs As New List(Of Domain.ConversionLog)   'Logs to write
-        Dim iInstCode As String
-        Dim iInstType As String
+        Dim sInstCode As String
+        Dim sInstType As String
         Dim iv As New InstrumentsValidator
 
         ' "InstCode" must match the Key1 alias in ConvertInstruments' query, or the lookup finds
         ' no column.
-        iInstCode = GetDataField(dr, docInstCodeField)
+        sInstCode = GetDataField(dr, docInstCodeField)
         ' The type (the instrument's name) is Key2, aliased InstType in the same query.
-        iInstType = GetDataField(dr, "InstType")
-        iv.setCode(iInstCode, iInstType, logs)
-        iv.setInstrumentName(iInstType, logs)
+        sInstType = GetDataField(dr, "InstType")
+        iv.setCode(sInstCode, sInstType, logs)
+        iv.setInstrumentName(sInstType, logs)
         i = iv.Validate                                 'Validate & Sanitize
         InsertInstrument(i)                             'Write to the db
         'Store logs, if any
